@@ -90,6 +90,8 @@ Public Class clsStructureGrab
     End Sub
     Private Sub GrabIndexes()
         Dim stSQL1 As String
+        m_Execution.AddPlan("DELETE DataStruct..tblIndexes")
+        m_Execution.AddPlan("DELETE DataStruct..tblIndexDetails")
         ' indid 0 and 255 are skipped, as are names matching '_WA_SYS%'. Bit 1 of status is read
         ' as IgnoreDups and bit 2048 as primary key.
         stSQL1 = "INSERT INTO DataStruct..tblIndexes ([ID],[Name],[TableID],[IgnoreDups],[Primary],[Unique]) " & _
@@ -141,6 +143,7 @@ Public Class clsStructureGrab
         Dim stSQL1 As String
         Dim rst As New ADODB.Recordset
         m_cnn.Execute("DELETE t FROM DataStruct..tblRelations AS t ")
+        m_cnn.Execute("DELETE t FROM DataStruct..tblRelationDetails AS t ")
         ' Cascade rules become 1 for CASCADE and 0 for anything else.
         stSQL1 = "INSERT INTO DataStruct..tblRelations ([ID],TableID,Name,CascadeUpdate,CascadeDelete) " & _
                 "SELECT r.ID,r.TableID,r.Name,r.UPDATE_RULE,r.DELETE_RULE " & _

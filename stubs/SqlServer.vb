@@ -271,7 +271,7 @@ Namespace SqlServerStandIn
             ' A plan batch: DECLARE @ERROR_DESC, the command, and an IF @@ERROR tail that logs on the server.
             t = Regex.Replace(t, "^\s*DECLARE\s+@ERROR_DESC\s+char\s*\(\s*200\s*\)", "", RegexOptions.IgnoreCase)
             t = Regex.Replace(t, "\bIF\s+@@ERROR\s*<>\s*0\s+BEGIN\b.*$", "", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-            t = t.Trim().TrimEnd(";"c).Trim()
+            t = Regex.Replace(t, "^(\s*\x03\d+\x02)+", "").Trim().TrimEnd(";"c).Trim()
             Return Statement(t, fKeyed)
         End Function
 

@@ -17,7 +17,12 @@ Module osql
         Dim stConnect As String = "Provider=SQLOLEDB;Data Source=" & opts("S") & ";Initial Catalog=" & If(opts.ContainsKey("D"), opts("D"), "master") &
             If(opts.ContainsKey("U"), ";User ID=" & opts("U") & ";Password=" & If(opts.ContainsKey("P"), opts("P"), ""), ";Integrated Security=SSPI")
         Dim cnn As New ADODB.Connection
-        cnn.Open(stConnect)
+        Try
+            cnn.Open(stConnect)
+        Catch ex As Exception
+            Console.Error.WriteLine("Msg: " & ex.Message)
+            Return 1
+        End Try
         Dim iErrors As Integer = 0
         For Each stBatch As String In Regex.Split(File.ReadAllText(opts("I")), "^\s*GO\s*$", RegexOptions.Multiline Or RegexOptions.IgnoreCase)
             If stBatch.Trim() = "" Then Continue For
