@@ -370,8 +370,6 @@ ErrL:
         Exit Sub
 
 ErrH:
-        Debugger.Break()
-        Resume
         stErr = "ERROR" & " - " & CStr(Err.Number) & ":" & Err.Description
         MsgBox(Err.Description)
         Err.Clear()
@@ -382,7 +380,7 @@ ErrH:
         Print(1, "")
         Print(1, stErr)
 
-        GoTo ErrL
+        Resume ErrL
 
         MsgBox(Err.Description)
         Resume ErrL

@@ -41,6 +41,10 @@ Public Class Ui
                                                                  failure = ex
                                                              End Try
                                                              answerer.Stop()
+                                                             ' The program leaves its distributor dialog undisposed; Mono's finalizer of it fails once the display is gone.
+                                                             For Each f As Form In m_handled
+                                                                 f.Dispose()
+                                                             Next
                                                              If Not Window.IsDisposed Then Click("cmdCancel")
                                                          End Sub
                                 starter.Start()
@@ -69,7 +73,9 @@ Public Class Ui
             If stText IsNot Nothing AndAlso CInt(Field(f, "msgbox_buttons")) = MessageBoxButtons.OK Then
                 f.DialogResult = DialogResult.OK
             ElseIf m_answers.Count > 0 Then
-                m_answers.Dequeue()(f)
+                ' Posted, so that a window the answer opens in turn is answered by a later tick.
+                Dim answer As Action(Of Form) = m_answers.Dequeue()
+                f.BeginInvoke(Sub() answer(f))
             Else
                 Messages.Add("UNANSWERED " & f.GetType().Name)
                 f.DialogResult = DialogResult.Cancel
