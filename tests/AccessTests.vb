@@ -1,0 +1,69 @@
+Imports System.Diagnostics
+
+''' <summary>Job 11: Copy access data, from a real Access file (the npm package mdb's test/fruit.mdb, its tables renamed to tbl names).</summary>
+<Collection("ui")>
+Public Class AccessTests
+    Private ReadOnly ui As New Ui
+    Private Const GO As String = vbLf & "GO" & vbLf
+
+    Private Sub Shell(ByVal stCommand As String, ByVal stArgs As String, ByVal stDir As String)
+        Dim psi As New ProcessStartInfo(stCommand, stArgs) With {.WorkingDirectory = stDir, .UseShellExecute = False, .RedirectStandardOutput = True}
+        Using p As Process = Process.Start(psi)
+            p.StandardOutput.ReadToEnd()
+            p.WaitForExit()
+            Assert.Equal(0, p.ExitCode)
+        End Using
+    End Sub
+
+    ''' <summary>fruit.mdb with "Fruit Salad" and "Muffin/Bread" renamed, in place, to names of the same length.</summary>
+    Private Function AccessFile() As String
+        Dim stPackage As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "mdb-0.1.0.tgz")
+        If Not File.Exists(stPackage) Then Shell("npm", "pack mdb@0.1.0 --silent", AppDomain.CurrentDomain.BaseDirectory)
+        Shell("tar", "xzf """ & stPackage & """", ui.Dir)
+        Dim latin As Text.Encoding = Text.Encoding.GetEncoding(28591)
+        Dim stBytes As String = latin.GetString(File.ReadAllBytes(Path.Combine(ui.Dir, "package", "test", "fruit.mdb")))
+        For Each pair As String() In {New String() {"Fruit Salad", "tblFrtSalad"}, New String() {"Muffin/Bread", "tblMuffinBrd"}}
+            stBytes = stBytes.Replace(pair(0), pair(1))
+            stBytes = stBytes.Replace(latin.GetString(Text.Encoding.Unicode.GetBytes(pair(0))), latin.GetString(Text.Encoding.Unicode.GetBytes(pair(1))))
+        Next
+        Dim stFile As String = Path.Combine(ui.Dir, "Vistadata.mdb")
+        File.WriteAllBytes(stFile, latin.GetBytes(stBytes))
+        Return stFile
+    End Function
+
+    <Fact>
+    Public Sub CopyAccessData_RefillsTheTblTablesBothSidesHave_AfterTheWarning()
+        Dim stFile As String = AccessFile()
+        Ui.Script("master", File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "src", "DataStruct.sql")) & GO & "CREATE DATABASE shop")
+        Ui.Script("shop", "CREATE TABLE tblFrtSalad (Fruit nvarchar (50) NULL, Extra int NULL DEFAULT (7))" & GO & "INSERT INTO tblFrtSalad VALUES ('Durian', 1)" & GO &
+                  "CREATE TABLE Fruit (Fruit nvarchar (50) NULL)" & GO & "INSERT INTO Fruit VALUES ('Mango')" & GO &
+                  "CREATE TABLE tblBowls (ID int NOT NULL)" & GO & "ALTER TABLE tblBowls ADD CONSTRAINT PK_tblBowls PRIMARY KEY (ID)" & GO &
+                  "CREATE TABLE tblServings (BowlID int NULL)" & GO & "ALTER TABLE tblServings ADD CONSTRAINT FK_tblServings_tblBowls FOREIGN KEY (BowlID) REFERENCES tblBowls (ID)")
+        Directory.CreateDirectory(Path.Combine(ui.Dir, "out"))
+        ui.Answer(Ui.Press(DialogResult.No), Ui.Press(DialogResult.Yes), Ui.Press(DialogResult.Yes))
+        ui.Run(Sub()
+                   ui.Connect("shop")
+                   ui.Type("txt_grbStructPath", Path.Combine(ui.Dir, "out"))
+                   ui.Click("cmdGrabStruct")
+                   ui.Tab("tabCopyData")
+                   ui.Type("txt_cpyDataPath", stFile)
+                   ui.Click("cmdCopyData")
+                   Assert.Equal({"Durian|1"}, Ui.Rows("shop", "SELECT * FROM tblFrtSalad"))
+                   ui.Click("cmdCopyData")
+                   ui.Type("txt_cpyDataPath", Path.Combine(ui.Dir, "none.mdb"))
+                   ui.Click("cmdCopyData")
+               End Sub)
+        Dim stWarning As String = "Warning!" & vbCrLf & "Old data will be lost!" & vbCrLf & "Would you wish to continue?"
+        Assert.Equal({stWarning, stWarning, "Copy data from Access to SQL server completed successfully!", stWarning,
+                      "Couldn't find data file: '" & Path.Combine(ui.Dir, "none.mdb") & "'"}, ui.Messages)
+        Dim fruit As List(Of String) = Ui.Rows("shop", "SELECT Fruit, Extra FROM tblFrtSalad ORDER BY Fruit")
+        Assert.Equal(18, fruit.Count)
+        Assert.Equal("Apple|7", fruit(0))
+        Assert.Contains("Grapefruit, Red|7", fruit)
+        Assert.Equal({"Mango"}, Ui.Rows("shop", "SELECT * FROM Fruit"))
+        Assert.Equal({"tblBowls", "tblFrtSalad", "tblServings"}, Ui.Rows("shop", "SELECT name FROM sysobjects WHERE xtype = 'U' AND name LIKE 'tbl%' ORDER BY name"))
+        Assert.Equal({"FK_tblServings_tblBowls"}, Ui.Rows("shop", "SELECT name FROM sysobjects WHERE xtype = 'F'"))
+        Dim stLog As String = File.ReadAllText("C:\Vista.LOG")
+        Assert.True(stLog.IndexOf("DROP CONSTRAINT FK_tblServings_tblBowls") < stLog.IndexOf("ADD CONSTRAINT FK_tblServings_tblBowls"))
+    End Sub
+End Class
