@@ -4,7 +4,6 @@ Imports System.Diagnostics
 <Collection("ui")>
 Public Class AccessTests
     Private ReadOnly ui As New Ui
-    Private Const GO As String = vbLf & "GO" & vbLf
 
     Private Sub Shell(ByVal stCommand As String, ByVal stArgs As String, ByVal stDir As String)
         Dim psi As New ProcessStartInfo(stCommand, stArgs) With {.WorkingDirectory = stDir, .UseShellExecute = False, .RedirectStandardOutput = True}
@@ -34,11 +33,12 @@ Public Class AccessTests
     <Fact>
     Public Sub CopyAccessData_RefillsTheTblTablesBothSidesHave_AfterTheWarning()
         Dim stFile As String = AccessFile()
-        Ui.Script("master", File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "src", "DataStruct.sql")) & GO & "CREATE DATABASE shop")
-        Ui.Script("shop", "CREATE TABLE tblFrtSalad (Fruit nvarchar (50) NULL, Extra int NULL DEFAULT (7))" & GO & "INSERT INTO tblFrtSalad VALUES ('Durian', 1)" & GO &
-                  "CREATE TABLE Fruit (Fruit nvarchar (50) NULL)" & GO & "INSERT INTO Fruit VALUES ('Mango')" & GO &
-                  "CREATE TABLE tblBowls (ID int NOT NULL)" & GO & "ALTER TABLE tblBowls ADD CONSTRAINT PK_tblBowls PRIMARY KEY (ID)" & GO &
-                  "CREATE TABLE tblServings (BowlID int NULL)" & GO & "ALTER TABLE tblServings ADD CONSTRAINT FK_tblServings_tblBowls FOREIGN KEY (BowlID) REFERENCES tblBowls (ID)")
+        Ui.MakeCatalog()
+        Ui.Script("master", "CREATE DATABASE shop")
+        Ui.Script("shop", "CREATE TABLE tblFrtSalad (Fruit nvarchar (50) NULL, Extra int NULL DEFAULT (7))" & Ui.GO & "INSERT INTO tblFrtSalad VALUES ('Durian', 1)" & Ui.GO &
+                  "CREATE TABLE Fruit (Fruit nvarchar (50) NULL)" & Ui.GO & "INSERT INTO Fruit VALUES ('Mango')" & Ui.GO &
+                  "CREATE TABLE tblBowls (ID int NOT NULL)" & Ui.GO & "ALTER TABLE tblBowls ADD CONSTRAINT PK_tblBowls PRIMARY KEY (ID)" & Ui.GO &
+                  "CREATE TABLE tblServings (BowlID int NULL)" & Ui.GO & "ALTER TABLE tblServings ADD CONSTRAINT FK_tblServings_tblBowls FOREIGN KEY (BowlID) REFERENCES tblBowls (ID)")
         Directory.CreateDirectory(Path.Combine(ui.Dir, "out"))
         ui.Answer(Ui.Press(DialogResult.No), Ui.Press(DialogResult.Yes), Ui.Press(DialogResult.Yes))
         ui.Run(Sub()

@@ -2,70 +2,69 @@
 <Collection("ui")>
 Public Class DataTests
     Private ReadOnly ui As New Ui
-    Private Const GO As String = vbLf & "GO" & vbLf
 
     ''' <summary>The tables that clsUpdateData names, on the head office's database and on the customer's.</summary>
     Private Const TABLES As String =
-        "CREATE TABLE tbl_cntDistributors (CodeNo nvarchar (10) NOT NULL, Country nvarchar (30) NULL, SerialNo nvarchar (20) NULL, pclID int NULL)" & GO &
-        "CREATE TABLE tbl_cntContacts (SerNum int NOT NULL, Company nvarchar (50) NULL, FirstName nvarchar (30) NULL, LastName nvarchar (30) NULL, Client bit NOT NULL DEFAULT (1), DELETED bit NOT NULL DEFAULT (0))" & GO &
-        "CREATE TABLE tbl_cntAddresses (ID int IDENTITY (1,1) NOT NULL, SerNum int NOT NULL, Street nvarchar (50) NULL)" & GO &
-        "CREATE TABLE tbl_cntPhones (ID int IDENTITY (1,1) NOT NULL, SerNum int NOT NULL, Phone nvarchar (20) NULL)" & GO &
-        "CREATE TABLE tbl_cntEMail (ID int IDENTITY (1,1) NOT NULL, SerNum int NOT NULL, EMail nvarchar (50) NULL)" & GO &
-        "CREATE TABLE tbl_pdcItems (ItemNo nvarchar (10) NOT NULL, Title nvarchar (30) NULL, Cost float NULL DEFAULT (0), UnitCost float NULL DEFAULT (0), DELETED bit NOT NULL DEFAULT (0))" & GO &
-        "CREATE TABLE tbl_pdcSeperation (ItemNo nvarchar (10) NOT NULL, Part nvarchar (10) NULL)" & GO &
-        "CREATE TABLE tbl_pdcCommon (CProductNo nvarchar (10) NOT NULL, Title nvarchar (30) NULL)" & GO &
-        "CREATE TABLE tbl_pdcCommonItems (ID int IDENTITY (1,1) NOT NULL, CProductNo nvarchar (10) NOT NULL, ItemNo nvarchar (10) NULL)" & GO &
-        "CREATE TABLE tbl_pdcItemsSuppliers (ItemNo nvarchar (10) NOT NULL, ContactID int NULL, UnitCost float NULL)" & GO &
-        "CREATE TABLE tbl_pdcPartNoSupplier (ItemNo nvarchar (10) NOT NULL, PartNo nvarchar (10) NULL)" & GO &
-        "CREATE TABLE tbl_pdcFinishList (ID int NOT NULL, Name nvarchar (20) NULL)" & GO &
-        "CREATE TABLE tbl_pdcFinish (ID int NOT NULL, ListID int NULL, Name nvarchar (20) NULL)" & GO &
-        "CREATE TABLE tbl_pdcFinishItemMap (FinishID int NOT NULL, ItemNo nvarchar (10) NULL)" & GO &
-        "CREATE TABLE tbl_pdcLengthUnits (Unit nvarchar (10) NOT NULL, Factor float NULL)" & GO &
-        "CREATE TABLE tbl_pclIndex (ID int NOT NULL, Name nvarchar (30) NULL)" & GO &
-        "CREATE TABLE tbl_pclItems (pclID int NOT NULL, ItemNo nvarchar (10) NULL, Price float NULL)" & GO &
-        "CREATE TABLE tbl_pclProducts (pclID int NOT NULL, ProductNo nvarchar (10) NULL, Price float NULL)" & GO &
+        "CREATE TABLE tbl_cntDistributors (CodeNo nvarchar (10) NOT NULL, Country nvarchar (30) NULL, SerialNo nvarchar (20) NULL, pclID int NULL)" & Ui.GO &
+        "CREATE TABLE tbl_cntContacts (SerNum int NOT NULL, Company nvarchar (50) NULL, FirstName nvarchar (30) NULL, LastName nvarchar (30) NULL, Client bit NOT NULL DEFAULT (1), DELETED bit NOT NULL DEFAULT (0))" & Ui.GO &
+        "CREATE TABLE tbl_cntAddresses (ID int IDENTITY (1,1) NOT NULL, SerNum int NOT NULL, Street nvarchar (50) NULL)" & Ui.GO &
+        "CREATE TABLE tbl_cntPhones (ID int IDENTITY (1,1) NOT NULL, SerNum int NOT NULL, Phone nvarchar (20) NULL)" & Ui.GO &
+        "CREATE TABLE tbl_cntEMail (ID int IDENTITY (1,1) NOT NULL, SerNum int NOT NULL, EMail nvarchar (50) NULL)" & Ui.GO &
+        "CREATE TABLE tbl_pdcItems (ItemNo nvarchar (10) NOT NULL, Title nvarchar (30) NULL, Cost float NULL DEFAULT (0), UnitCost float NULL DEFAULT (0), DELETED bit NOT NULL DEFAULT (0))" & Ui.GO &
+        "CREATE TABLE tbl_pdcSeperation (ItemNo nvarchar (10) NOT NULL, Part nvarchar (10) NULL)" & Ui.GO &
+        "CREATE TABLE tbl_pdcCommon (CProductNo nvarchar (10) NOT NULL, Title nvarchar (30) NULL)" & Ui.GO &
+        "CREATE TABLE tbl_pdcCommonItems (ID int IDENTITY (1,1) NOT NULL, CProductNo nvarchar (10) NOT NULL, ItemNo nvarchar (10) NULL)" & Ui.GO &
+        "CREATE TABLE tbl_pdcItemsSuppliers (ItemNo nvarchar (10) NOT NULL, ContactID int NULL, UnitCost float NULL)" & Ui.GO &
+        "CREATE TABLE tbl_pdcPartNoSupplier (ItemNo nvarchar (10) NOT NULL, PartNo nvarchar (10) NULL)" & Ui.GO &
+        "CREATE TABLE tbl_pdcFinishList (ID int NOT NULL, Name nvarchar (20) NULL)" & Ui.GO &
+        "CREATE TABLE tbl_pdcFinish (ID int NOT NULL, ListID int NULL, Name nvarchar (20) NULL)" & Ui.GO &
+        "CREATE TABLE tbl_pdcFinishItemMap (FinishID int NOT NULL, ItemNo nvarchar (10) NULL)" & Ui.GO &
+        "CREATE TABLE tbl_pdcLengthUnits (Unit nvarchar (10) NOT NULL, Factor float NULL)" & Ui.GO &
+        "CREATE TABLE tbl_pclIndex (ID int NOT NULL, Name nvarchar (30) NULL)" & Ui.GO &
+        "CREATE TABLE tbl_pclItems (pclID int NOT NULL, ItemNo nvarchar (10) NULL, Price float NULL)" & Ui.GO &
+        "CREATE TABLE tbl_pclProducts (pclID int NOT NULL, ProductNo nvarchar (10) NULL, Price float NULL)" & Ui.GO &
         "CREATE TABLE tblIcons ([Key] int NOT NULL, Ico1 nvarchar (9) NULL, Ico2 nvarchar (9) NULL, Ico3 nvarchar (9) NULL, Ico4 nvarchar (9) NULL, Ico5 nvarchar (9) NULL, Ico6 nvarchar (9) NULL, Ico7 nvarchar (9) NULL, " &
-        "Logo nvarchar (9) NULL, CompanyTitle1 nvarchar (9) NULL, CompanyAddress1 nvarchar (9) NULL, CompanyTitle2 nvarchar (9) NULL, CompanyAddress2 nvarchar (9) NULL)" & GO &
-        "CREATE TABLE tblPayment (PayMent nvarchar (20) NOT NULL, Days int NULL, Hide bit NOT NULL DEFAULT (0))" & GO &
-        "CREATE TABLE tblProperties (prpName nvarchar (20) NOT NULL, prpValue nvarchar (20) NULL)" & GO &
+        "Logo nvarchar (9) NULL, CompanyTitle1 nvarchar (9) NULL, CompanyAddress1 nvarchar (9) NULL, CompanyTitle2 nvarchar (9) NULL, CompanyAddress2 nvarchar (9) NULL)" & Ui.GO &
+        "CREATE TABLE tblPayment (PayMent nvarchar (20) NOT NULL, Days int NULL, Hide bit NOT NULL DEFAULT (0))" & Ui.GO &
+        "CREATE TABLE tblProperties (prpName nvarchar (20) NOT NULL, prpValue nvarchar (20) NULL)" & Ui.GO &
         "ALTER TABLE tbl_pclItems ADD CONSTRAINT FK_tbl_pclItems_tbl_pclIndex FOREIGN KEY (pclID) REFERENCES tbl_pclIndex (ID)"
 
     Private Const HEAD_ROWS As String =
-        "INSERT INTO tbl_cntDistributors VALUES ('D001', 'Spain', 'S-111', 5)" & GO & "INSERT INTO tbl_cntDistributors VALUES ('D002', 'Italy', 'I-222', 6)" & GO &
-        "INSERT INTO tbl_cntContacts (SerNum, Company, FirstName, LastName) VALUES (1, 'Other Co', 'Bo', 'Smith')" & GO &
-        "INSERT INTO tbl_cntContacts (SerNum, Company, FirstName, LastName) VALUES (4, 'Northwind Displays Inc.', 'Alex', 'Sample')" & GO &
-        "INSERT INTO tbl_cntAddresses (SerNum, Street) VALUES (1, 'Elsewhere')" & GO & "INSERT INTO tbl_cntAddresses (SerNum, Street) VALUES (4, 'Main St 1')" & GO &
-        "INSERT INTO tbl_cntPhones (SerNum, Phone) VALUES (4, '555-1234')" & GO & "INSERT INTO tbl_cntEMail (SerNum, EMail) VALUES (4, 'alex@nw')" & GO &
-        "INSERT INTO tbl_pdcItems VALUES ('I1', 'Chair', 12.5, 10, 0)" & GO & "INSERT INTO tbl_pdcItems VALUES ('I2', 'Old', 1, 1, 1)" & GO &
-        "INSERT INTO tbl_pdcSeperation VALUES ('I1', 'leg')" & GO & "INSERT INTO tbl_pdcCommon VALUES ('C1', 'Chair set')" & GO & "INSERT INTO tbl_pdcCommon VALUES ('C2', 'Table set')" & GO &
-        "INSERT INTO tbl_pdcCommonItems (CProductNo, ItemNo) VALUES ('C1', 'I1')" & GO & "INSERT INTO tbl_pdcCommonItems (CProductNo, ItemNo) VALUES ('C2', 'I1')" & GO &
-        "INSERT INTO tbl_pdcItemsSuppliers VALUES ('I1', 4, 9.5)" & GO & "INSERT INTO tbl_pdcFinishList VALUES (1, 'Wood')" & GO &
-        "INSERT INTO tbl_pdcFinish VALUES (1, 1, 'Oak')" & GO & "INSERT INTO tbl_pdcFinishItemMap VALUES (1, 'I1')" & GO & "INSERT INTO tbl_pdcLengthUnits VALUES ('cm', 1)" & GO &
-        "INSERT INTO tbl_pclIndex VALUES (1, 'DEFAULT')" & GO & "INSERT INTO tbl_pclIndex VALUES (5, 'Distributers')" & GO & "INSERT INTO tbl_pclIndex VALUES (6, 'Distributers')" & GO &
-        "INSERT INTO tbl_pclItems VALUES (1, 'I1', 20)" & GO & "INSERT INTO tbl_pclItems VALUES (5, 'I1', 18)" & GO & "INSERT INTO tbl_pclItems VALUES (6, 'I1', 17)" & GO &
-        "INSERT INTO tbl_pclProducts VALUES (1, 'C2', 50)" & GO & "INSERT INTO tbl_pclProducts VALUES (5, 'C1', 35)" & GO & "INSERT INTO tbl_pclProducts VALUES (5, 'C2', 45)" & GO &
-        "INSERT INTO tblIcons VALUES (0, 'h1', 'h2', 'h3', 'h4', 'h5', 'h6', 'h7', 'HQLOGO', 'HQ', 'HQ st', NULL, NULL)" & GO &
-        "INSERT INTO tblPayment VALUES ('Special-D', 30, 0)" & GO & "INSERT INTO tblPayment VALUES ('Cash', 0, 0)" & GO &
-        "INSERT INTO tblProperties VALUES ('SECRET1', 's3cr3t')" & GO & "INSERT INTO tblProperties VALUES ('OTHER', 'x')"
+        "INSERT INTO tbl_cntDistributors VALUES ('D001', 'Spain', 'S-111', 5)" & Ui.GO & "INSERT INTO tbl_cntDistributors VALUES ('D002', 'Italy', 'I-222', 6)" & Ui.GO &
+        "INSERT INTO tbl_cntContacts (SerNum, Company, FirstName, LastName) VALUES (1, 'Other Co', 'Bo', 'Smith')" & Ui.GO &
+        "INSERT INTO tbl_cntContacts (SerNum, Company, FirstName, LastName) VALUES (4, 'Northwind Displays Inc.', 'Alex', 'Sample')" & Ui.GO &
+        "INSERT INTO tbl_cntAddresses (SerNum, Street) VALUES (1, 'Elsewhere')" & Ui.GO & "INSERT INTO tbl_cntAddresses (SerNum, Street) VALUES (4, 'Main St 1')" & Ui.GO &
+        "INSERT INTO tbl_cntPhones (SerNum, Phone) VALUES (4, '555-1234')" & Ui.GO & "INSERT INTO tbl_cntEMail (SerNum, EMail) VALUES (4, 'alex@nw')" & Ui.GO &
+        "INSERT INTO tbl_pdcItems VALUES ('I1', 'Chair', 12.5, 10, 0)" & Ui.GO & "INSERT INTO tbl_pdcItems VALUES ('I2', 'Old', 1, 1, 1)" & Ui.GO &
+        "INSERT INTO tbl_pdcSeperation VALUES ('I1', 'leg')" & Ui.GO & "INSERT INTO tbl_pdcCommon VALUES ('C1', 'Chair set')" & Ui.GO & "INSERT INTO tbl_pdcCommon VALUES ('C2', 'Table set')" & Ui.GO &
+        "INSERT INTO tbl_pdcCommonItems (CProductNo, ItemNo) VALUES ('C1', 'I1')" & Ui.GO & "INSERT INTO tbl_pdcCommonItems (CProductNo, ItemNo) VALUES ('C2', 'I1')" & Ui.GO &
+        "INSERT INTO tbl_pdcItemsSuppliers VALUES ('I1', 4, 9.5)" & Ui.GO & "INSERT INTO tbl_pdcFinishList VALUES (1, 'Wood')" & Ui.GO &
+        "INSERT INTO tbl_pdcFinish VALUES (1, 1, 'Oak')" & Ui.GO & "INSERT INTO tbl_pdcFinishItemMap VALUES (1, 'I1')" & Ui.GO & "INSERT INTO tbl_pdcLengthUnits VALUES ('cm', 1)" & Ui.GO &
+        "INSERT INTO tbl_pclIndex VALUES (1, 'DEFAULT')" & Ui.GO & "INSERT INTO tbl_pclIndex VALUES (5, 'Distributers')" & Ui.GO & "INSERT INTO tbl_pclIndex VALUES (6, 'Distributers')" & Ui.GO &
+        "INSERT INTO tbl_pclItems VALUES (1, 'I1', 20)" & Ui.GO & "INSERT INTO tbl_pclItems VALUES (5, 'I1', 18)" & Ui.GO & "INSERT INTO tbl_pclItems VALUES (6, 'I1', 17)" & Ui.GO &
+        "INSERT INTO tbl_pclProducts VALUES (1, 'C2', 50)" & Ui.GO & "INSERT INTO tbl_pclProducts VALUES (5, 'C1', 35)" & Ui.GO & "INSERT INTO tbl_pclProducts VALUES (5, 'C2', 45)" & Ui.GO &
+        "INSERT INTO tblIcons VALUES (0, 'h1', 'h2', 'h3', 'h4', 'h5', 'h6', 'h7', 'HQLOGO', 'HQ', 'HQ st', NULL, NULL)" & Ui.GO &
+        "INSERT INTO tblPayment VALUES ('Special-D', 30, 0)" & Ui.GO & "INSERT INTO tblPayment VALUES ('Cash', 0, 0)" & Ui.GO &
+        "INSERT INTO tblProperties VALUES ('SECRET1', 's3cr3t')" & Ui.GO & "INSERT INTO tblProperties VALUES ('OTHER', 'x')"
 
     Private Const CUSTOMER_ROWS As String =
-        "INSERT INTO tbl_cntContacts (SerNum, Company, FirstName, LastName) VALUES (1, 'Local', 'Lo', 'Cal')" & GO &
-        "INSERT INTO tbl_cntContacts (SerNum, Company, FirstName, LastName) VALUES (2, 'Northwind Displays Inc.', 'Alex', 'Sample')" & GO &
-        "INSERT INTO tbl_cntAddresses (SerNum, Street) VALUES (1, 'Local st')" & GO & "INSERT INTO tbl_cntAddresses (SerNum, Street) VALUES (2, 'Old st')" & GO &
-        "INSERT INTO tbl_pdcItems VALUES ('I9', 'Local', 3, 3, 0)" & GO & "INSERT INTO tbl_pdcCommon VALUES ('C1', 'Chair set local')" & GO &
-        "INSERT INTO tbl_pdcCommonItems (CProductNo, ItemNo) VALUES ('C1', 'I9')" & GO &
-        "INSERT INTO tbl_pclIndex VALUES (1, 'DEFAULT')" & GO & "INSERT INTO tbl_pclIndex VALUES (3, 'Recommended')" & GO & "INSERT INTO tbl_pclIndex VALUES (8, 'Distributers')" & GO &
-        "INSERT INTO tbl_pclItems VALUES (1, 'I9', 1)" & GO & "INSERT INTO tbl_pclItems VALUES (3, 'I9', 2)" & GO & "INSERT INTO tbl_pclItems VALUES (8, 'I9', 3)" & GO &
-        "INSERT INTO tblIcons VALUES (0, NULL, NULL, NULL, NULL, NULL, NULL, NULL, 'OLD', 'Mine', 'My st', NULL, NULL)" & GO &
-        "INSERT INTO tblPayment VALUES ('Special-D', 10, 0)" & GO & "INSERT INTO tblProperties VALUES ('SECRET1', 'old')"
+        "INSERT INTO tbl_cntContacts (SerNum, Company, FirstName, LastName) VALUES (1, 'Local', 'Lo', 'Cal')" & Ui.GO &
+        "INSERT INTO tbl_cntContacts (SerNum, Company, FirstName, LastName) VALUES (2, 'Northwind Displays Inc.', 'Alex', 'Sample')" & Ui.GO &
+        "INSERT INTO tbl_cntAddresses (SerNum, Street) VALUES (1, 'Local st')" & Ui.GO & "INSERT INTO tbl_cntAddresses (SerNum, Street) VALUES (2, 'Old st')" & Ui.GO &
+        "INSERT INTO tbl_pdcItems VALUES ('I9', 'Local', 3, 3, 0)" & Ui.GO & "INSERT INTO tbl_pdcCommon VALUES ('C1', 'Chair set local')" & Ui.GO &
+        "INSERT INTO tbl_pdcCommonItems (CProductNo, ItemNo) VALUES ('C1', 'I9')" & Ui.GO &
+        "INSERT INTO tbl_pclIndex VALUES (1, 'DEFAULT')" & Ui.GO & "INSERT INTO tbl_pclIndex VALUES (3, 'Recommended')" & Ui.GO & "INSERT INTO tbl_pclIndex VALUES (8, 'Distributers')" & Ui.GO &
+        "INSERT INTO tbl_pclItems VALUES (1, 'I9', 1)" & Ui.GO & "INSERT INTO tbl_pclItems VALUES (3, 'I9', 2)" & Ui.GO & "INSERT INTO tbl_pclItems VALUES (8, 'I9', 3)" & Ui.GO &
+        "INSERT INTO tblIcons VALUES (0, NULL, NULL, NULL, NULL, NULL, NULL, NULL, 'OLD', 'Mine', 'My st', NULL, NULL)" & Ui.GO &
+        "INSERT INTO tblPayment VALUES ('Special-D', 10, 0)" & Ui.GO & "INSERT INTO tblProperties VALUES ('SECRET1', 'old')"
 
     ''' <summary>The catalog grabbed from the head office, naming every table for Grab data; then Updatedata.dat grabbed into out/.</summary>
     Private Function Prepare(ByVal stCustomerRows As String) As String
-        Ui.Script("master", File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "src", "DataStruct.sql")))
-        Ui.Script("master", "CREATE DATABASE head" & GO & "CREATE DATABASE cust")
-        Ui.Script("head", TABLES & GO & HEAD_ROWS)
-        Ui.Script("cust", TABLES & GO & stCustomerRows)
-        Ui.Script("DataStruct", String.Join(GO, Ui.Rows("head", "SELECT name FROM sysobjects WHERE xtype = 'U'").Select(Function(t) "INSERT INTO tblUpdatingList VALUES ('" & t & "')")))
+        Ui.MakeCatalog()
+        Ui.Script("master", "CREATE DATABASE head" & Ui.GO & "CREATE DATABASE cust")
+        Ui.Script("head", TABLES & Ui.GO & HEAD_ROWS)
+        Ui.Script("cust", TABLES & Ui.GO & stCustomerRows)
+        Ui.Script("DataStruct", String.Join(Ui.GO, Ui.Rows("head", "SELECT name FROM sysobjects WHERE xtype = 'U'").Select(Function(t) "INSERT INTO tblUpdatingList VALUES ('" & t & "')")))
         Dim stOut As String = Path.Combine(ui.Dir, "out")
         Directory.CreateDirectory(stOut)
         ui.Run(Sub()
@@ -126,7 +125,7 @@ Public Class DataTests
     <Fact>
     Public Sub GrabData_WithoutTheCatalogEndsWithItsError_AndTheProgramGoesOn()
         Ui.Script("master", "CREATE DATABASE head")
-        Ui.Script("head", TABLES & GO & HEAD_ROWS)
+        Ui.Script("head", TABLES & Ui.GO & HEAD_ROWS)
         ui.Run(Sub()
                    ui.Connect("head")
                    ui.Tab("tabGrabData")
@@ -185,7 +184,7 @@ Public Class DataTests
         Assert.Equal({"6|Local", "7|Northwind Displays Inc."}, Ui.Rows("cust", "SELECT SerNum, Company FROM tbl_cntContacts ORDER BY SerNum"))
         Assert.Equal({"0|I1|20", "1|I1|20", "6|I1|17"}, Ui.Rows("cust", "SELECT * FROM tbl_pclItems ORDER BY pclID"))
 
-        Ui.Script("cust", "CREATE TABLE tblStop (ID int NULL)" & GO & "DROP TABLE tblProperties" & GO & "CREATE TABLE tblProperties (prpName nvarchar (20) NOT NULL, Extra int NOT NULL)")
+        Ui.Script("cust", "CREATE TABLE tblStop (ID int NULL)" & Ui.GO & "DROP TABLE tblProperties" & Ui.GO & "CREATE TABLE tblProperties (prpName nvarchar (20) NOT NULL, Extra int NOT NULL)")
         Update(stFile, Login(New List(Of String), "D002 - Italy", "I-222"))
         Assert.Equal({"There were errors on updating your data-file recorded in C:\errors.LOG"}, ui.Messages)
         Assert.Equal({"6|Local", "7|Northwind Displays Inc."}, Ui.Rows("cust", "SELECT SerNum, Company FROM tbl_cntContacts ORDER BY SerNum"))

@@ -5,8 +5,8 @@ Public Class GeneralTests
 
     Private Sub MakeShop()
         Ui.Script("master", "CREATE DATABASE shop")
-        Ui.Script("shop", "CREATE TABLE tblItems (ID int IDENTITY (1,1) NOT NULL, Name nvarchar(20) NULL)" & vbLf & "GO" & vbLf &
-                  "INSERT INTO tblItems (Name) VALUES ('chair')" & vbLf & "GO" & vbLf & "INSERT INTO tblItems (Name) VALUES ('table')")
+        Ui.Script("shop", "CREATE TABLE tblItems (ID int IDENTITY (1,1) NOT NULL, Name nvarchar(20) NULL)" & Ui.GO &
+                  "INSERT INTO tblItems (Name) VALUES ('chair')" & Ui.GO & "INSERT INTO tblItems (Name) VALUES ('table')")
     End Sub
 
     <Fact>

@@ -2,40 +2,39 @@
 <Collection("ui")>
 Public Class StructureTests
     Private ReadOnly ui As New Ui
-    Private Const GO As String = vbLf & "GO" & vbLf
 
     ''' <summary>The head office's database: identity, defaults, nulls, char lengths, keys, indexes, a cascading relation, a trigger, a view, a procedure.</summary>
     Private Const HEAD As String =
-        "CREATE TABLE tblCustomers (ID int IDENTITY (1,1) NOT NULL, Name nvarchar (40) NOT NULL, City nvarchar (30) NULL DEFAULT ('Paris'), Active bit NOT NULL DEFAULT (1))" & GO &
-        "ALTER TABLE tblCustomers ADD CONSTRAINT PK_tblCustomers PRIMARY KEY (ID)" & GO &
-        "CREATE UNIQUE INDEX IX_Name ON tblCustomers (Name)" & GO &
-        "CREATE TABLE tblOrders (ID int IDENTITY (10,5) NOT NULL, CustomerID int NOT NULL, Code char (6) NULL, Qty int NULL DEFAULT (0))" & GO &
-        "ALTER TABLE tblOrders ADD CONSTRAINT PK_tblOrders PRIMARY KEY (ID)" & GO &
-        "CREATE INDEX IX_CodeCustomer ON tblOrders (Code, CustomerID)" & GO &
-        "ALTER TABLE tblOrders ADD CONSTRAINT FK_tblOrders_tblCustomers FOREIGN KEY (CustomerID) REFERENCES tblCustomers (ID) ON DELETE CASCADE" & GO &
-        "CREATE TABLE tblProducts (ProductNo nvarchar (10) NOT NULL, Title nvarchar (50) NULL)" & GO &
-        "CREATE INDEX IX_Title ON tblProducts (Title)" & GO &
-        "CREATE TRIGGER trOrders ON tblOrders FOR INSERT AS UPDATE tblOrders SET Code = 'NEW' WHERE Code IS NULL" & GO &
-        "CREATE VIEW tblvBigOrders AS SELECT ID, Qty FROM tblOrders WHERE Qty > 10 AND Code <> 'it''s'" & GO &
-        "CREATE PROCEDURE spCountOrders AS SELECT COUNT(*) FROM tblOrders WHERE Code = 'A'" & GO &
+        "CREATE TABLE tblCustomers (ID int IDENTITY (1,1) NOT NULL, Name nvarchar (40) NOT NULL, City nvarchar (30) NULL DEFAULT ('Paris'), Active bit NOT NULL DEFAULT (1))" & Ui.GO &
+        "ALTER TABLE tblCustomers ADD CONSTRAINT PK_tblCustomers PRIMARY KEY (ID)" & Ui.GO &
+        "CREATE UNIQUE INDEX IX_Name ON tblCustomers (Name)" & Ui.GO &
+        "CREATE TABLE tblOrders (ID int IDENTITY (10,5) NOT NULL, CustomerID int NOT NULL, Code char (6) NULL, Qty int NULL DEFAULT (0))" & Ui.GO &
+        "ALTER TABLE tblOrders ADD CONSTRAINT PK_tblOrders PRIMARY KEY (ID)" & Ui.GO &
+        "CREATE INDEX IX_CodeCustomer ON tblOrders (Code, CustomerID)" & Ui.GO &
+        "ALTER TABLE tblOrders ADD CONSTRAINT FK_tblOrders_tblCustomers FOREIGN KEY (CustomerID) REFERENCES tblCustomers (ID) ON DELETE CASCADE" & Ui.GO &
+        "CREATE TABLE tblProducts (ProductNo nvarchar (10) NOT NULL, Title nvarchar (50) NULL)" & Ui.GO &
+        "CREATE INDEX IX_Title ON tblProducts (Title)" & Ui.GO &
+        "CREATE TRIGGER trOrders ON tblOrders FOR INSERT AS UPDATE tblOrders SET Code = 'NEW' WHERE Code IS NULL" & Ui.GO &
+        "CREATE VIEW tblvBigOrders AS SELECT ID, Qty FROM tblOrders WHERE Qty > 10 AND Code <> 'it''s'" & Ui.GO &
+        "CREATE PROCEDURE spCountOrders AS SELECT COUNT(*) FROM tblOrders WHERE Code = 'A'" & Ui.GO &
         "INSERT INTO tblCustomers (Name) VALUES ('Ada')"
 
     ''' <summary>A customer's older database: tblOrders missing, tblOld extra, Name shorter (rebuilt, with rows), IX_Title missing, IX_Extra extra.</summary>
     Private Const CUSTOMER As String =
-        "CREATE TABLE tblCustomers (ID int IDENTITY (1,1) NOT NULL, Name nvarchar (20) NOT NULL, City nvarchar (30) NULL DEFAULT ('Paris'), Active bit NOT NULL DEFAULT (1))" & GO &
-        "ALTER TABLE tblCustomers ADD CONSTRAINT PK_tblCustomers PRIMARY KEY (ID)" & GO &
-        "SET IDENTITY_INSERT tblCustomers ON" & GO &
-        "INSERT INTO tblCustomers (ID, Name, City) VALUES (3, 'Bea', 'Rome')" & GO &
-        "INSERT INTO tblCustomers (ID, Name, City) VALUES (7, 'Cy', NULL)" & GO &
-        "SET IDENTITY_INSERT tblCustomers OFF" & GO &
-        "CREATE TABLE tblProducts (ProductNo nvarchar (10) NOT NULL, Title nvarchar (50) NULL)" & GO &
-        "CREATE INDEX IX_Extra ON tblProducts (ProductNo)" & GO &
-        "INSERT INTO tblProducts (ProductNo, Title) VALUES ('P1', 'Desk')" & GO &
+        "CREATE TABLE tblCustomers (ID int IDENTITY (1,1) NOT NULL, Name nvarchar (20) NOT NULL, City nvarchar (30) NULL DEFAULT ('Paris'), Active bit NOT NULL DEFAULT (1))" & Ui.GO &
+        "ALTER TABLE tblCustomers ADD CONSTRAINT PK_tblCustomers PRIMARY KEY (ID)" & Ui.GO &
+        "SET IDENTITY_INSERT tblCustomers ON" & Ui.GO &
+        "INSERT INTO tblCustomers (ID, Name, City) VALUES (3, 'Bea', 'Rome')" & Ui.GO &
+        "INSERT INTO tblCustomers (ID, Name, City) VALUES (7, 'Cy', NULL)" & Ui.GO &
+        "SET IDENTITY_INSERT tblCustomers OFF" & Ui.GO &
+        "CREATE TABLE tblProducts (ProductNo nvarchar (10) NOT NULL, Title nvarchar (50) NULL)" & Ui.GO &
+        "CREATE INDEX IX_Extra ON tblProducts (ProductNo)" & Ui.GO &
+        "INSERT INTO tblProducts (ProductNo, Title) VALUES ('P1', 'Desk')" & Ui.GO &
         "CREATE TABLE tblOld (ID int NULL)"
 
     Private Sub MakeDatabases()
-        Ui.Script("master", File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "src", "DataStruct.sql")))
-        Ui.Script("master", "CREATE DATABASE head" & GO & "CREATE DATABASE cust")
+        Ui.MakeCatalog()
+        Ui.Script("master", "CREATE DATABASE head" & Ui.GO & "CREATE DATABASE cust")
         Ui.Script("head", HEAD)
         Ui.Script("cust", CUSTOMER)
     End Sub
@@ -125,8 +124,8 @@ Public Class StructureTests
 
     <Fact>
     Public Sub UpdateStructure_RollsEverythingBackWhenAStepFails_AndNeedsItsFile()
-        Ui.Script("master", File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "src", "DataStruct.sql")))
-        Ui.Script("master", "CREATE DATABASE head" & GO & "CREATE DATABASE cust")
+        Ui.MakeCatalog()
+        Ui.Script("master", "CREATE DATABASE head" & Ui.GO & "CREATE DATABASE cust")
         Ui.Script("head", HEAD.Replace("City nvarchar (30) NULL DEFAULT ('Paris')", "City nvarchar (30) NOT NULL").Replace("(Name) VALUES ('Ada')", "(Name, City) VALUES ('Ada', 'Oslo')"))
         Ui.Script("cust", CUSTOMER)
         Dim stOut As String = Path.Combine(ui.Dir, "out")
@@ -144,12 +143,12 @@ Public Class StructureTests
     ''' <summary>A relation over two columns becomes one constraint; a procedure longer than one syscomments row is joined into one.</summary>
     <Fact>
     Public Sub UpdateStructure_JoinsRelationColumnsAndProcedureChunks()
-        Ui.Script("master", File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "src", "DataStruct.sql")))
-        Ui.Script("master", "CREATE DATABASE head" & GO & "CREATE DATABASE cust")
+        Ui.MakeCatalog()
+        Ui.Script("master", "CREATE DATABASE head" & Ui.GO & "CREATE DATABASE cust")
         Dim stLong As String = "CREATE PROCEDURE spLong AS SELECT '" & New String("x"c, 5000) & "' AS A, 'it''s' AS B"
-        Ui.Script("head", "CREATE TABLE tblA (K1 int NOT NULL, K2 int NOT NULL)" & GO & "ALTER TABLE tblA ADD CONSTRAINT PK_tblA PRIMARY KEY (K1, K2)" & GO &
-                  "CREATE TABLE tblB (ID int NOT NULL, A1 int NULL, A2 int NULL)" & GO &
-                  "ALTER TABLE tblB ADD CONSTRAINT FK_tblB_tblA FOREIGN KEY (A1, A2) REFERENCES tblA (K1, K2)" & GO & stLong)
+        Ui.Script("head", "CREATE TABLE tblA (K1 int NOT NULL, K2 int NOT NULL)" & Ui.GO & "ALTER TABLE tblA ADD CONSTRAINT PK_tblA PRIMARY KEY (K1, K2)" & Ui.GO &
+                  "CREATE TABLE tblB (ID int NOT NULL, A1 int NULL, A2 int NULL)" & Ui.GO &
+                  "ALTER TABLE tblB ADD CONSTRAINT FK_tblB_tblA FOREIGN KEY (A1, A2) REFERENCES tblA (K1, K2)" & Ui.GO & stLong)
         Dim stOut As String = Path.Combine(ui.Dir, "out")
         Grab(stOut)
         Assert.Equal(2, Ui.Rows("head", "SELECT text FROM syscomments").Count)

@@ -140,6 +140,13 @@ Public Class Ui
     End Sub
 
     ' ------------------------------------------------------------ the server, as the tests see it
+    Public Const GO As String = vbLf & "GO" & vbLf
+
+    ''' <summary>The DataStruct catalog, made from src/DataStruct.sql as the README says.</summary>
+    Public Shared Sub MakeCatalog()
+        Script("master", File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "src", "DataStruct.sql")))
+    End Sub
+
     Private Shared Function Open(ByVal stDatabase As String) As ADODB.Connection
         Dim cnn As New ADODB.Connection
         cnn.Open("Data Source=(local);Initial Catalog=" & stDatabase & ";Integrated Security=SSPI")
