@@ -1,6 +1,5 @@
 ' Stand-in for ADODB (Microsoft ActiveX Data Objects, a COM library): the members that the program
 ' calls. Connections go to the SQL Server stand-in (SqlServer.vb); recordsets hold their rows.
-Imports System.Collections.Generic
 Imports System.Text.RegularExpressions
 
 Namespace ADODB

@@ -1,8 +1,5 @@
 ' Stand-in for DAO (Data Access Objects, the Jet engine's COM library): reads .mdb files through
 ' Debian's mdbtools (mdb-tables, mdb-schema, mdb-export), read only, with the members the program calls.
-Imports System.Collections
-Imports System.Collections.Generic
-Imports System.Diagnostics
 Imports System.Globalization
 Imports System.Text
 Imports System.Text.RegularExpressions

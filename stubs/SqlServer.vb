@@ -2,7 +2,6 @@
 ' (through Mono.Data.Sqlite). Its state lives in the folder named by STANDIN_SQLSERVER_DIR, else in
 ' sqlserver/ beside this assembly. The T-SQL that the program sends is rewritten for SQLite, and
 ' the system tables it reads are built from the SQLite schema and the stand-in's own __ss_meta table.
-Imports System.Collections.Generic
 Imports System.IO
 Imports System.Text
 Imports System.Text.RegularExpressions

@@ -1,5 +1,3 @@
-Imports System.Diagnostics
-
 ''' <summary>Job 11: Copy access data, from a real Access file (the npm package mdb's test/fruit.mdb, its tables renamed to tbl names).</summary>
 <Collection("ui")>
 Public Class AccessTests
