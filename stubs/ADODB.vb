@@ -20,13 +20,11 @@ Namespace ADODB
 
     Public Enum LockTypeEnum
         adLockReadOnly = 1
-        adLockPessimistic = 2
         adLockOptimistic = 3
         adLockBatchOptimistic = 4
     End Enum
 
     Public Enum SearchDirectionEnum
-        adSearchBackward = -1
         adSearchForward = 1
     End Enum
 

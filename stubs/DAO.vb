@@ -11,15 +11,11 @@ Namespace DAO
         dbInteger = 3
         dbLong = 4
         dbCurrency = 5
-        dbSingle = 6
         dbDouble = 7
         dbDate = 8
-        dbBinary = 9
         dbText = 10
         dbLongBinary = 11
         dbMemo = 12
-        dbGUID = 15
-        dbNumeric = 19
     End Enum
 
     Public Class DBEngine
