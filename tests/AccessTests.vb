@@ -37,12 +37,9 @@ Public Class AccessTests
                   "CREATE TABLE Fruit (Fruit nvarchar (50) NULL)" & Ui.GO & "INSERT INTO Fruit VALUES ('Mango')" & Ui.GO &
                   "CREATE TABLE tblBowls (ID int NOT NULL)" & Ui.GO & "ALTER TABLE tblBowls ADD CONSTRAINT PK_tblBowls PRIMARY KEY (ID)" & Ui.GO &
                   "CREATE TABLE tblServings (BowlID int NULL)" & Ui.GO & "ALTER TABLE tblServings ADD CONSTRAINT FK_tblServings_tblBowls FOREIGN KEY (BowlID) REFERENCES tblBowls (ID)")
-        Directory.CreateDirectory(Path.Combine(ui.Dir, "out"))
         ui.Answer(Ui.Press(DialogResult.No), Ui.Press(DialogResult.Yes), Ui.Press(DialogResult.Yes))
         ui.Run(Sub()
-                   ui.Connect("shop")
-                   ui.Type("txt_grbStructPath", Path.Combine(ui.Dir, "out"))
-                   ui.Click("cmdGrabStruct")
+                   ui.GrabStructure("shop", Path.Combine(ui.Dir, "out"))
                    ui.Tab("tabCopyData")
                    ui.Type("txt_cpyDataPath", stFile)
                    ui.Click("cmdCopyData")

@@ -40,13 +40,7 @@ Public Class StructureTests
     End Sub
 
     Private Sub Grab(ByVal stOut As String)
-        Directory.CreateDirectory(stOut)
-        ui.Run(Sub()
-                   ui.Connect("head")
-                   ui.Tab("tabGrabData")
-                   ui.Type("txt_grbStructPath", stOut)
-                   ui.Click("cmdGrabStruct")
-               End Sub)
+        ui.Run(Sub() ui.GrabStructure("head", stOut))
     End Sub
 
     <Fact>

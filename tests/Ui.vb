@@ -134,6 +134,15 @@ Public Class Ui
         Type("txtPassword", stPassword)
     End Sub
 
+    ''' <summary>Grab data > Grab structure on the database, into the folder (made first).</summary>
+    Public Sub GrabStructure(ByVal stDatabase As String, ByVal stOut As String)
+        Directory.CreateDirectory(stOut)
+        Connect(stDatabase)
+        Tab("tabGrabData")
+        Type("txt_grbStructPath", stOut)
+        Click("cmdGrabStruct")
+    End Sub
+
     Public Sub Tab(ByVal stPage As String)
         Dim pages As TabControl = Control(Of TabControl)("Pages")
         pages.SelectedTab = pages.TabPages.Cast(Of TabPage)().First(Function(p) p.Name = stPage)
