@@ -940,7 +940,7 @@ L2:
         Print(1, "") : Print(1, stError)
         fError = True
 
-        GoTo L0
+        Resume L0
         MsgBox(Err.Description)
         fError = True
         Resume L0
@@ -954,7 +954,7 @@ L2:
         Dim fIdentity As Boolean, fText As Boolean = False
         Dim rs1 As ADODB.Recordset
         Dim stTable As String, stSQL As String, stFields As String, stValues As String
-        Dim stField As String
+        Dim stField As String, stIdentity As String = ""
 
         stTable = tdf.Name
         rs1 = m_cnn.Execute("SELECT t1.name,convert(bit,status & 128) IsIdentity FROM syscolumns t1 WHERE ID=OBJECT_ID('" & Replace(stTable, "'", "''") & "')")
@@ -984,7 +984,7 @@ L2:
 
             End If
 
-            If rs1.Fields("IsIdentity").Value Then fIdentity = True
+            If rs1.Fields("IsIdentity").Value Then fIdentity = True : stIdentity = rs1.Fields("Name").Value
             rs1.MoveNext()
         End While
 
@@ -999,7 +999,7 @@ L2:
             If fIdentity Then
                 stField = ""
                 On Error Resume Next
-                stField = tdf.Fields(rs1.Fields("FieldName").Value).Name
+                stField = tdf.Fields(stIdentity).Name
                 On Error GoTo 0
                 fIdentity = (stField <> "")
             End If

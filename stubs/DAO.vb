@@ -114,11 +114,10 @@ Namespace DAO
             For Each mField As Match In Regex.Matches(mTable.Groups(1).Value, "^\s*\[([^\]]+)\]\s+([^,\r\n]+?)\s*,?\s*$", RegexOptions.Multiline)
                 m_fields.Add(New Field(mField.Groups(1).Value, mField.Groups(2).Value))
             Next
-            For Each mIndex As Match In Regex.Matches(stSchema, "(?:CREATE\s+(?:UNIQUE\s+)?INDEX\s+\[([^\]]*)\]\s+ON\s+\[[^\]]*\]|CONSTRAINT\s+\[([^\]]*)\]\s+(PRIMARY\s+KEY))\s*\(([^)]*)\)", RegexOptions.IgnoreCase)
-                Dim ind As New Index
-                Dim stName As String = mIndex.Groups(1).Value & mIndex.Groups(2).Value
-                ind.Primary = mIndex.Groups(3).Success OrElse stName = "PrimaryKey" OrElse stName.EndsWith("_pkey")
-                For Each mCol As Match In Regex.Matches(mIndex.Groups(4).Value, "\[([^\]]+)\]")
+            ' The access back end prints no index; the mysql one prints each with its columns.
+            For Each mIndex As Match In Regex.Matches(Database.Tool("mdb-schema", "-T", Name, m_db.FileName, "mysql"), "ADD\s+(?:(PRIMARY\s+KEY)|(?:UNIQUE\s+)?INDEX\s+`[^`]*`)\s*\(([^)]*)\)", RegexOptions.IgnoreCase)
+                Dim ind As New Index With {.Primary = mIndex.Groups(1).Success}
+                For Each mCol As Match In Regex.Matches(mIndex.Groups(2).Value, "`([^`]+)`")
                     ind.Fields.Add(New Field(mCol.Groups(1).Value, ""))
                 Next
                 m_indexes.Add(ind)
