@@ -32,6 +32,47 @@ CREATE TABLE tbl_tmpIndexes (IndexName nvarchar (128) NULL, TableName nvarchar (
 GO
 CREATE TABLE tblUpdatingList (UpdateTable nvarchar (128) NOT NULL)
 GO
+-- The tables that Grab data copies into Updatedata.
+INSERT INTO tblUpdatingList VALUES ('tbl_cntDistributors')
+GO
+INSERT INTO tblUpdatingList VALUES ('tbl_pdcItems')
+GO
+INSERT INTO tblUpdatingList VALUES ('tbl_pdcSeperation')
+GO
+INSERT INTO tblUpdatingList VALUES ('tbl_pdcCommon')
+GO
+INSERT INTO tblUpdatingList VALUES ('tbl_pdcCommonItems')
+GO
+INSERT INTO tblUpdatingList VALUES ('tbl_pdcItemsSuppliers')
+GO
+INSERT INTO tblUpdatingList VALUES ('tbl_pdcFinishList')
+GO
+INSERT INTO tblUpdatingList VALUES ('tbl_pdcFinish')
+GO
+INSERT INTO tblUpdatingList VALUES ('tbl_pdcFinishItemMap')
+GO
+INSERT INTO tblUpdatingList VALUES ('tbl_cntContacts')
+GO
+INSERT INTO tblUpdatingList VALUES ('tbl_cntAddresses')
+GO
+INSERT INTO tblUpdatingList VALUES ('tbl_cntPhones')
+GO
+INSERT INTO tblUpdatingList VALUES ('tbl_cntEMail')
+GO
+INSERT INTO tblUpdatingList VALUES ('tbl_pdcLengthUnits')
+GO
+INSERT INTO tblUpdatingList VALUES ('tbl_pclIndex')
+GO
+INSERT INTO tblUpdatingList VALUES ('tbl_pclItems')
+GO
+INSERT INTO tblUpdatingList VALUES ('tbl_pclProducts')
+GO
+INSERT INTO tblUpdatingList VALUES ('tblIcons')
+GO
+INSERT INTO tblUpdatingList VALUES ('tblPayment')
+GO
+INSERT INTO tblUpdatingList VALUES ('tblProperties')
+GO
 -- One row per column of each relation: PTable holds the foreign key, FTable is the table it references.
 CREATE VIEW qryRelationsDetails AS SELECT r.ID AS RelationID, r.Name, pt.TableName AS PTable, ft.TableName AS FTable,
 	pf.FieldName AS PField, ff.FieldName AS FField, r.CascadeDelete, r.CascadeUpdate, d.SerNum

@@ -58,13 +58,12 @@ Public Class DataTests
         "INSERT INTO tblIcons VALUES (0, NULL, NULL, NULL, NULL, NULL, NULL, NULL, 'OLD', 'Mine', 'My st', NULL, NULL)" & Ui.GO &
         "INSERT INTO tblPayment VALUES ('Special-D', 10, 0)" & Ui.GO & "INSERT INTO tblProperties VALUES ('SECRET1', 'old')"
 
-    ''' <summary>The catalog grabbed from the head office, naming every table for Grab data; then Updatedata.dat grabbed into out/.</summary>
+    ''' <summary>The catalog as shipped, grabbed from the head office; then Updatedata.dat grabbed into out/.</summary>
     Private Function Prepare(ByVal stCustomerRows As String) As String
         Ui.MakeCatalog()
         Ui.Script("master", "CREATE DATABASE head" & Ui.GO & "CREATE DATABASE cust")
         Ui.Script("head", TABLES & Ui.GO & HEAD_ROWS)
         Ui.Script("cust", TABLES & Ui.GO & stCustomerRows)
-        Ui.Script("DataStruct", String.Join(Ui.GO, Ui.Rows("head", "SELECT name FROM sysobjects WHERE xtype = 'U'").Select(Function(t) "INSERT INTO tblUpdatingList VALUES ('" & t & "')")))
         Dim stOut As String = Path.Combine(ui.Dir, "out")
         ui.Run(Sub()
                    ui.GrabStructure("head", stOut)
