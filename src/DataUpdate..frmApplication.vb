@@ -106,6 +106,7 @@ tError:
         On Error Resume Next
         objSQL.Open(stConnectionString)
         TestConnection = Err.Number = 0
+        objSQL.Close()
         If Not TestConnection And ShowMessage Then
             MsgBox("Couldn't connect", vbOKOnly + vbCritical)
         End If
@@ -140,8 +141,9 @@ tError:
         End With
     End Sub
 
-    Private Sub txtStructPath_ModifiedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles txt_grbStructPath.ModifiedChanged
-        txt_migStructPath.Text = txt_grbStructPath.Text
+    Private Sub txtStructPath_ModifiedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles txt_grbStructPath.TextChanged
+        ' Update structure reads the DataStruct.dat that Grab structure writes into this folder.
+        txt_migStructPath.Text = txt_grbStructPath.Text + "\DataStruct.dat"
     End Sub
 
     Private Sub cmdTransferData_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdCopyData.Click
@@ -340,9 +342,10 @@ tError:
         Dim objSQL As ADODB.Connection
         Dim stConnectionString As String
 
-        ' Creation always connects to master as sa with an empty password, whatever the login
-        ' fields say, because the target database does not exist yet.
-        stConnectionString = utlConnectLine(cmbServer.Text, "master", "sa", "", True)
+        ' Creation always connects to master with the administrator login of App.config
+        ' (AdminLogin, AdminPassword), whatever the login fields say, because the target database
+        ' does not exist yet.
+        stConnectionString = utlConnectLine(cmbServer.Text, "master", Configuration.ConfigurationSettings.AppSettings("AdminLogin"), Configuration.ConfigurationSettings.AppSettings("AdminPassword"), True)
         objSQL = New ADODB.Connection
         objSQL = utlConnectDatabase(stConnectionString)
         If objSQL Is Nothing Then
@@ -353,11 +356,13 @@ tError:
         ' Stops here rather than touching an existing database.
         If utlDBExist(objSQL, txtDatabase.Text) Then
             MessageBox.Show("Database: '" & txtDatabase.Text & "' already exist!", "Update data", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+            objSQL.Close()
             Exit Sub
         End If
 
         If Not utlCreateDatabase(objSQL, txtDatabase.Text, False, "") Then
             MessageBox.Show("ERROR: on creating '" & txtDatabase.Text & "' database!", "Update data", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            objSQL.Close()
             Exit Sub
         End If
 
@@ -366,10 +371,12 @@ tError:
         If chkLogin.Checked And txtLogin.Text <> "sa" And txtLogin.Text <> "" Then
             If Not utlCreateLogin(objSQL, txtLogin.Text, txtPassword.Text, txtDatabase.Text, txtLogin.Text) Then
                 MessageBox.Show("ERROR: on creating login '" & txtLogin.Text & "'!", "Update data", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                objSQL.Close()
                 Exit Sub
             End If
         End If
         MessageBox.Show("The database: '" & txtDatabase.Text & "' was created successfully", "Update data", MessageBoxButtons.OK, MessageBoxIcon.Information)
+        objSQL.Close()
 
     End Sub
 
@@ -392,6 +399,7 @@ tError:
         stBackUpLocation = GetFolder(txt_grbStructPath.Text)
         If stBackUpLocation = "" Then
             MessageBox.Show("You must choose location fot back up file!", "Update dtat", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+            objSQL.Close()
             Exit Sub
         End If
         ' The folder name is "Vista-BackUp" followed by day, month and year, without zero padding,
@@ -411,6 +419,7 @@ tError:
         If utlExportDatabase(objSQL, txtDatabase.Text, stBackUpLocation, True) Then
             MessageBox.Show("Data backup created in: " & stBackUpLocation, "Update data", MessageBoxButtons.OK, MessageBoxIcon.Information)
         End If
+        objSQL.Close()
         Cursor = Cursors.Default
     End Sub
 
@@ -429,9 +438,9 @@ tError:
             Exit Sub
         End If
 
-        ' Like create, restore connects to master as sa, since the target may be absent or about
-        ' to be replaced.
-        stConnectionString = utlConnectLine(cmbServer.Text, "master", "sa", "", True)
+        ' Like create, restore connects to master with the administrator login, since the target
+        ' may be absent or about to be replaced.
+        stConnectionString = utlConnectLine(cmbServer.Text, "master", Configuration.ConfigurationSettings.AppSettings("AdminLogin"), Configuration.ConfigurationSettings.AppSettings("AdminPassword"), True)
         objSQL = utlConnectDatabase(stConnectionString)
         If objSQL Is Nothing Then
             MessageBox.Show("Couldn't connect to '" & cmbServer.Text & "' server", "Update data", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
@@ -442,6 +451,7 @@ tError:
         stRestoreFile = GetFilePath(txt_migStructPath.Text, "Data files (*.dat)|*.dat")
         If stRestoreFile = "" Then
             MessageBox.Show("You must choose data file!", "Update data", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+            objSQL.Close()
             Exit Sub
         End If
 
@@ -450,6 +460,7 @@ tError:
         If utlDBExist(objSQL, txtDatabase.Text) Then
             If MessageBox.Show("After restoring current data will be replaced by data from restore file!" & vbCrLf & _
                "Would you wish to continue?", "Update data", MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2) = DialogResult.No Then
+                objSQL.Close()
                 Exit Sub
             End If
         End If
@@ -458,6 +469,7 @@ tError:
         If utlImportDatabase(objSQL, txtDatabase.Text, stRestoreFile) Then
             MessageBox.Show("The database was restored successfully!", "Update data", MessageBoxButtons.OK, MessageBoxIcon.Information)
         End If
+        objSQL.Close()
         Cursor = Cursors.Default
     End Sub
 

@@ -31,8 +31,9 @@ Public Class clsExecution
         If stDescription <> "" Then
             stResult = stResult & stCommand & vbCrLf
             stResult = stResult & "IF @@ERROR<>0 BEGIN "
-            ' Quotes are doubled so the description cannot end the string literal early.
-            stResult = stResult & "SET @ERROR_DESC='echo error in " & Replace(stDescription, "'", "''") & ">>C:\Errors.log' "
+            ' Quotes are doubled so the description cannot end the string literal early, and the
+            ' shell's special characters take a caret, so that echo writes them instead of running them.
+            stResult = stResult & "SET @ERROR_DESC='echo error in " & Replace(Text.RegularExpressions.Regex.Replace(stDescription, "[\^&|<>()""%]", "^$0"), "'", "''") & ">>C:\Errors.log' "
             stResult = stResult & "exec master..xp_cmdshell @ERROR_DESC "
             stResult = stResult & "END" & vbCrLf
         Else
@@ -107,6 +108,7 @@ Public Class clsExecution
                 cnn.CommitTrans()
             End If
         End If
+        cnn.Close()
         'Write Log
         FileOpen(1, "C:\Errors.log", OpenMode.Append, OpenAccess.Write)
         Print(1, vbNewLine & vbNewLine & "Finished logging on: " & Now)

@@ -23,6 +23,7 @@ Public Class clsFolderDialog
         Dim mReturnVal As DialogResult
         fb.Description = m_Description
         fb.RootFolder = Environment.SpecialFolder.MyComputer
+        fb.SelectedPath = StartLoc
         mReturnVal = fb.ShowDialog
 
         ' ReturnPath is "" unless the user confirmed with OK, so callers can test for an empty

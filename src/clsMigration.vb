@@ -243,7 +243,7 @@ L1:
     Private Sub CreateIndexes()
         On Error GoTo L0
         Dim rs As New ADODB.Recordset, fPrimary As Boolean
-        Dim stSQL As String, stIndex As String, stFields As String, stName As String
+        Dim stSQL As String, stIndex As String, stFields As String, stName As String, stTable As String
 
         ' The ORDER BY keeps each index's columns contiguous and in key order (SerNum). The
         ' name-change grouping below depends on this.
@@ -262,15 +262,16 @@ L1:
 
         While Not rs.EOF
             System.Windows.Forms.Application.DoEvents()
-            ' Under Option Compare Text this comparison ignores case.
-            If stName <> rs.Fields("IndexName").Value Then
+            ' Under Option Compare Text this comparison ignores case. Index names belong to their
+            ' table, so the same name on the next table starts a new index.
+            If stName <> rs.Fields("IndexName").Value Or stTable <> rs.Fields("TableName").Value Then
                 ' the index name is changed so save index settings
                 ' and prepare for analize new index settings
                 If stIndex <> "" Then
                     ' Drops the trailing comma, so "[A],[B]," becomes "[A],[B]".
                     stFields = Left(stFields, Len(stFields) - 1)
                     stIndex = stIndex & "(" & stFields & ")"
-                    m_Execution.AddPlan(stIndex, "Create index " & rs.Fields("IndexName").Value, False, 0)
+                    m_Execution.AddPlan(stIndex, "Create index " & stName, False, 0)
                     stIndex = ""
                     stFields = ""
                 End If
@@ -292,6 +293,7 @@ L1:
                     stIndex = stIndex & " ON " & rs.Fields("TableName").Value
                 End If
                 stName = rs.Fields("IndexName").Value
+                stTable = rs.Fields("TableName").Value
                 fPrimary = rs.Fields("Primary").Value
             End If
 
@@ -309,8 +311,7 @@ L1:
         End If
         Exit Sub
 L0:
-        Stop
-        Resume
+        Err.Raise(Err.Number, , Err.Description)
     End Sub
 
 #End Region
@@ -752,7 +753,7 @@ L0:
         m_frmProgress.SetStatus("Import template database...")
         System.Windows.Forms.Application.DoEvents()
         ' If the import fails, the function returns False and nothing is executed.
-        If (Not utlImportDatabase(m_cnn, "DataStruct", m_stDataStructPath)) Then Exit Function
+        If (Not utlImportDatabase(m_cnn, "DataStruct", m_stDataStructPath)) Then m_cnn.Close() : Exit Function
 
         ' The analysis queries read sysobjects, sysindexes and INFORMATION_SCHEMA without a
         ' database prefix, so they see the customer database only after this switch. Template
@@ -812,6 +813,7 @@ L0:
         m_frmProgress.Close()
         m_frmProgress = Nothing
         FileClose(1)
+        m_cnn.Close()
 
         If VerType() = "Primary" Then
             Shell("notepad ""C:\Vista.LOG""", AppWinStyle.MaximizedFocus)
@@ -843,9 +845,10 @@ L3:
         FileOpen(1, "C:\Vista.LOG", OpenMode.Output, OpenAccess.Write)
         Print(1, m_Execution.ExecLines)
         Print(1, "") : Print(1, stError)
+        FileClose(1)
         fError = True
 
-        GoTo L0
+        Resume L0
         MsgBox(Err.Description)
         fError = True
         Resume L0
@@ -868,7 +871,7 @@ L3:
         m_cnn = utlConnectDatabase(ConnectLine)
         If m_cnn Is Nothing Then Exit Sub
 
-        If (Not utlLinkServer(m_cnn, "VistaACCESS", m_stVistaDataPath)) Then Exit Sub
+        If (Not utlLinkServer(m_cnn, "VistaACCESS", m_stVistaDataPath)) Then m_cnn.Close() : Exit Sub
 
         m_frmProgress = New frmProgress
 
@@ -905,7 +908,7 @@ L3:
 
         m_frmProgress.SetStatus("Executing the script")
 
-        m_Execution.ExecPlan(ConnectLine, False)
+        fError = Not m_Execution.ExecPlan(ConnectLine, False)
 L0:
         On Error Resume Next
 
@@ -917,6 +920,8 @@ L0:
         m_frmProgress.Close()
         m_frmProgress = Nothing
         FileClose(1)
+        m_cnn.Close()
+        m_db.Close()
 
         If VerType() = "Primary" Then
             Shell("notepad ""C:\Vista.LOG""", AppWinStyle.MaximizedFocus)
@@ -938,6 +943,7 @@ L2:
         FileOpen(1, "C:\Vista.LOG", OpenMode.Output, OpenAccess.Write)
         Print(1, m_Execution.ExecLines)
         Print(1, "") : Print(1, stError)
+        FileClose(1)
         fError = True
 
         Resume L0
@@ -1067,7 +1073,7 @@ L2:
             If ind.Primary Then Exit For
         Next
 
-        If Not ind.Primary Then Exit Sub
+        If ind Is Nothing OrElse Not ind.Primary Then Exit Sub
 
         For Each fld In ind.Fields
             stJoin = stJoin & "t.[" & fld.Name & "]=s.[" & fld.Name & "] AND "
@@ -1105,7 +1111,7 @@ L2:
         If Not (rs2.BOF And rs2.EOF) Then rs2.MoveLast()
         If rs1.RecordCount <> rs2.RecordCount Then
             MsgBox("Problem in datatransfer query")
-            Stop
+            Exit Sub
         End If
         If Not (rs1.BOF And rs1.EOF) Then rs1.MoveFirst()
         If Not (rs2.BOF And rs2.EOF) Then rs2.MoveFirst()
@@ -1131,7 +1137,6 @@ L2:
         rs2 = Nothing
         Exit Sub
 L0:
-        Stop
-        Resume
+        Err.Raise(Err.Number, , Err.Description)
     End Sub
 End Class

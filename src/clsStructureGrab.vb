@@ -151,7 +151,8 @@ Public Class clsStructureGrab
         m_cnn.Execute(stSQL1)
         stSQL1 = "INSERT INTO DataStruct..tblRelationDetails (RelationID,FieldID,ForeignFieldID,ForeignTableID,SerNum) " & _
         "SELECT f.ID,f.FieldID,f.ForeignFieldID,f.ForeignTableID,f.KeyNo " & _
-        "FROM (SELECT k.keyno,k.constid as id,k.fkeyid As TableID,k.rkeyid as ForeignTableID, k.fkey as FieldID,k.rkey as ForeignFieldID FROM sysforeignkeys k) as f"
+        "FROM (SELECT k.keyno,k.constid as id,k.fkeyid As TableID,k.rkeyid as ForeignTableID, k.fkey as FieldID,k.rkey as ForeignFieldID FROM sysforeignkeys k) as f " & _
+        "WHERE f.ID IN (SELECT ID FROM DataStruct..tblRelations)"
         m_cnn.Execute(stSQL1)
     End Sub
     Private Function LockDatabase() As Boolean
@@ -224,6 +225,7 @@ theend:
         m_frmProgress.Close()
         m_frmProgress = Nothing
         FileClose(1)
+        m_cnn.Close()
         If VerType() = "Primary" Then
             Shell("notepad ""C:\Vista.LOG""", AppWinStyle.NormalFocus)
             Shell("notepad ""C:\errors.LOG""", AppWinStyle.NormalFocus)
@@ -244,8 +246,9 @@ choke:
         Print(1, m_Execution.ExecLines)
         Print(1, "")
         Print(1, stEr)
+        FileClose(1)
 
-        GoTo theend
+        Resume theend
         MsgBox(Err.Description)
         Resume
 

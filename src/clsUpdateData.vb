@@ -356,6 +356,7 @@ ErrL:
 
         ' Write the Execution lines to a log file
         On Error Resume Next
+        m_cnn.Close()
         If Dir(LogFile) <> "" Then Kill(LogFile)
         FileOpen(1, LogFile, OpenMode.Append, OpenAccess.Write)
         Print(1, m_Execution.ExecLines)
@@ -379,6 +380,7 @@ ErrH:
         Print(1, m_Execution.ExecLines)
         Print(1, "")
         Print(1, stErr)
+        FileClose(1)
 
         Resume ErrL
 
@@ -465,11 +467,11 @@ ErrH:
         End If
 
         If bExists Then
-            ' An existing list keeps its local ID. Its rows are deleted and the new ones are
-            ' copied under lID.
+            ' An existing list keeps its local ID. Its index and item rows are replaced under lID;
+            ' its product prices are kept, and only new products get theirs from the transfer.
             m_Execution.AddPlan("DELETE tbl_pclIndex FROM tbl_pclIndex WHERE ID=" & CStr(lID), "", False, 0)
             m_Execution.AddPlan("DELETE tbl_pclItems FROM tbl_pclItems WHERE pclID=" & CStr(lID), "", False, 0)
-            m_Execution.AddPlan("DELETE tbl_pclProducts FROM tbl_pclProducts WHERE pclID=" & CStr(lID), "", False, 0)
+            m_Execution.AddPlan("DELETE tbl_pclProducts FROM tbl_pclProducts WHERE pclID=" & CStr(lID) & " AND ProductNo IN (SELECT CProductNo FROM Updatedata..tbl_tmpNewProducts)", "", False, 0)
             CopyTable(m_stDatabase, "Updatedata", "tbl_pclIndex", "ID=" & CStr(lSrcID), "ID", CStr(lID))
             CopyTable(m_stDatabase, "Updatedata", "tbl_pclItems", "pclID=" & CStr(lSrcID), "pclID", CStr(lID))
             CopyTable(m_stDatabase, "Updatedata", "tbl_pclProducts", "pclID=" & CStr(lSrcID) & " AND ProductNo IN (SELECT CProductNo FROM Updatedata..tbl_tmpNewProducts)", "pclID", CStr(lID))
@@ -538,6 +540,7 @@ ErrH:
         Dim NoError As Boolean = False, bOK As Boolean = False
         Dim stMsg As String, stErr As String, stBackUpPath As String
 
+        On Error GoTo ErrH
         m_cnn = utlConnectDatabase(ConnectLine())
         If m_cnn Is Nothing Then Exit Sub
 
@@ -557,9 +560,8 @@ ErrH:
             MessageBox.Show("Update data was canceled!", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
             GoTo ErrL
         End If
-        ' The first five characters of the chosen entry hold CodeNo. For "AB1 - Spain",
-        ' Trim(Left(...,5)) gives "AB1".
-        m_stDistributer = Trim(Left(m_stDistributer, 5))
+        ' CodeNo is the text before " - " in the chosen entry, so "AB1 - Spain" gives "AB1".
+        m_stDistributer = Trim(Left(m_stDistributer, InStr(m_stDistributer, " - ") - 1))
 
         ' The backup name is day_month_year without zero padding, so a second run on the same day
         ' reuses the same path.
@@ -615,6 +617,7 @@ ErrL:
         On Error Resume Next
         ' Reached on success and on failure; the transfer database is always dropped here.
         utlDropDatabase(m_cnn, "Updatedata")
+        m_cnn.Close()
 
         ' The log is deleted before the append, so it holds only this run's plan lines.
         If Dir(LogFile) <> "" Then Kill(LogFile)
@@ -650,9 +653,10 @@ ErrH:
         Print(1, m_Execution.ExecLines)
         Print(1, "")
         Print(1, stErr)
+        FileClose(1)
         NoError = True
 
-        GoTo ErrL
+        Resume ErrL
 
         MsgBox(Err.Description)
         NoError = True

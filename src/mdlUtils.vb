@@ -154,8 +154,7 @@ L0:
         End While
         Exit Sub
 L0:
-        Stop
-        Resume
+        Err.Raise(Err.Number, , Err.Description)
     End Sub
 
     Public Sub utlDropDatabase(ByRef m_cnn As ADODB.Connection, ByVal stDatabase As String)
@@ -359,7 +358,7 @@ L2:
 
         l_stAddUser = "sp_grantdbaccess '" & SqlText(stLoginName) & "','" & SqlText(stUserName) & "'"
 
-        l_stAddRole = "sp_addrolemember 'db_owner','" & SqlText(stLoginName) & "'"
+        l_stAddRole = "sp_addrolemember 'db_owner','" & SqlText(stUserName) & "'"
         On Error Resume Next
 
         cnn.Execute(stCreateString)

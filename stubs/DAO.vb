@@ -51,6 +51,10 @@ Namespace DAO
             End Using
         End Function
 
+        ''' <summary>Nothing to release: each read runs mdbtools on the file and holds no handle to it.</summary>
+        Public Sub Close()
+        End Sub
+
         Friend ReadOnly Property FileName As String
             Get
                 Return m_stFile

@@ -625,7 +625,8 @@ Namespace SqlServerStandIn
                 Throw New Exception("There is already an index on table '" & stTable & "' named '" & stName & "'.")
             End If
             Dim stIndex As String = "__ss_ix_" & Guid.NewGuid().ToString("N")
-            Dim cols As List(Of String) = SplitTop(stCols).ConvertAll(Function(c) Q(Unquote(Regex.Replace(c, "\s+(ASC|DESC)$", "", RegexOptions.IgnoreCase))))
+            ' Backticks, not Q: SQLite reads a double-quoted name that is no column as a string, where SQL Server refuses it.
+            Dim cols As List(Of String) = SplitTop(stCols).ConvertAll(Function(c) "`" & Unquote(Regex.Replace(c, "\s+(ASC|DESC)$", "", RegexOptions.IgnoreCase)).Replace("`", "``") & "`")
             Run("CREATE " & If(stKind <> "", "UNIQUE ", "") & "INDEX " & stSchema & "." & Q(stIndex) & " ON " & Q(stTable) & " (" & String.Join(",", cols) & ")")
             Run("INSERT INTO " & Meta(stSchema) & "(kind, tbl, name, a, b) VALUES ('I', @p0, @p1, @p2, @p3)", stTable, stName, stIndex, stKind)
         End Sub

@@ -41,7 +41,7 @@ Public Class AccessTests
                   "CREATE TABLE tblBowls (ID int NOT NULL)" & Ui.GO & "ALTER TABLE tblBowls ADD CONSTRAINT PK_tblBowls PRIMARY KEY (ID)" & Ui.GO &
                   "CREATE TABLE tblServings (BowlID int NULL)" & Ui.GO & "ALTER TABLE tblServings ADD CONSTRAINT FK_tblServings_tblBowls FOREIGN KEY (BowlID) REFERENCES tblBowls (ID)")
         File.WriteAllText(Path.Combine(ui.Dir, "x.mdb"), "not an Access file")
-        ui.Answer(Ui.Press(DialogResult.No), Ui.Press(DialogResult.Yes), Ui.Press(DialogResult.Yes), Ui.Press(DialogResult.Yes))
+        ui.Answer(Ui.Press(DialogResult.No), Ui.Press(DialogResult.Yes), Ui.Press(DialogResult.Yes), Ui.Press(DialogResult.Yes), Ui.Press(DialogResult.Yes))
         Dim stLog As String = ""
         ui.Run(Sub()
                    ui.GrabStructure("shop", Path.Combine(ui.Dir, "out"))
@@ -51,6 +51,8 @@ Public Class AccessTests
                    Assert.Equal({"Durian|1"}, Ui.Rows("shop", "SELECT * FROM tblFrtSalad"))
                    ui.Click("cmdCopyData")
                    stLog = File.ReadAllText("C:\Vista.LOG")
+                   Ui.Script("shop", "CREATE TABLE tblMuffinBrd (fruit nvarchar (50) NULL, Must int NOT NULL)")
+                   ui.Click("cmdCopyData")
                    ui.Type("txt_cpyDataPath", Path.Combine(ui.Dir, "none.mdb"))
                    ui.Click("cmdCopyData")
                    ui.Type("txt_cpyDataPath", Path.Combine(ui.Dir, "x.mdb"))
@@ -58,7 +60,7 @@ Public Class AccessTests
                    ui.Click("cmdTestConnection")
                End Sub)
         Dim stWarning As String = "Warning!" & vbCrLf & "Old data will be lost!" & vbCrLf & "Would you wish to continue?"
-        Assert.Equal({stWarning, stWarning, "Copy data from Access to SQL server completed successfully!", stWarning,
+        Assert.Equal({stWarning, stWarning, "Copy data from Access to SQL server completed successfully!", stWarning, stWarning,
                       "Couldn't find data file: '" & Path.Combine(ui.Dir, "none.mdb") & "'", stWarning, "mdb-tables: Couldn't open database." & vbLf, "Connected successfully"}, ui.Messages)
         Dim fruit As List(Of String) = Ui.Rows("shop", "SELECT Fruit, Extra FROM tblFrtSalad ORDER BY Fruit")
         Assert.Equal(18, fruit.Count)
@@ -67,7 +69,7 @@ Public Class AccessTests
         Assert.Equal({"Apple|2|12", "Apricot|2|8"}, Ui.Rows("shop", "SELECT * FROM tblFr ORDER BY Fruit").Take(2))
         Assert.Equal(37, Ui.Rows("shop", "SELECT * FROM tblFr").Count)
         Assert.Equal({"Mango"}, Ui.Rows("shop", "SELECT * FROM Fruit"))
-        Assert.Equal({"tblBowls", "tblFr", "tblFrtSalad", "tblServings"}, Ui.Rows("shop", "SELECT name FROM sysobjects WHERE xtype = 'U' AND name LIKE 'tbl%' ORDER BY name"))
+        Assert.Equal({"tblBowls", "tblFr", "tblFrtSalad", "tblMuffinBrd", "tblServings"}, Ui.Rows("shop", "SELECT name FROM sysobjects WHERE xtype = 'U' AND name LIKE 'tbl%' ORDER BY name"))
         Assert.Equal({"FK_tblServings_tblBowls"}, Ui.Rows("shop", "SELECT name FROM sysobjects WHERE xtype = 'F'"))
         Assert.True(stLog.IndexOf("DROP CONSTRAINT FK_tblServings_tblBowls") < stLog.IndexOf("ADD CONSTRAINT FK_tblServings_tblBowls"))
         Assert.True(stLog.IndexOf("SET IDENTITY_INSERT tblFr ON") < stLog.IndexOf("INSERT INTO tblFr (") AndAlso stLog.IndexOf("INSERT INTO tblFr (") < stLog.IndexOf("SET IDENTITY_INSERT tblFr OFF"))

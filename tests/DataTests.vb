@@ -30,7 +30,7 @@ Public Class DataTests
         "ALTER TABLE tbl_pclItems ADD CONSTRAINT FK_tbl_pclItems_tbl_pclIndex FOREIGN KEY (pclID) REFERENCES tbl_pclIndex (ID)"
 
     Private Const HEAD_ROWS As String =
-        "INSERT INTO tbl_cntDistributors VALUES ('D001', 'Spain', 'S-111', 5)" & Ui.GO & "INSERT INTO tbl_cntDistributors VALUES ('D002', 'Italy', 'I-222', 6)" & Ui.GO &
+        "INSERT INTO tbl_cntDistributors VALUES ('D001', 'Spain', 'S-111', 5)" & Ui.GO & "INSERT INTO tbl_cntDistributors VALUES ('D02', 'Italy', 'I-222', 6)" & Ui.GO &
         "INSERT INTO tbl_cntContacts (SerNum, Company, FirstName, LastName) VALUES (1, 'Other Co', 'Bo', 'Smith')" & Ui.GO &
         "INSERT INTO tbl_cntContacts (SerNum, Company, FirstName, LastName) VALUES (4, 'Northwind Displays Inc.', 'Alex', 'Sample')" & Ui.GO &
         "INSERT INTO tbl_cntAddresses (SerNum, Street) VALUES (1, 'Elsewhere')" & Ui.GO & "INSERT INTO tbl_cntAddresses (SerNum, Street) VALUES (4, 'Main St 1')" & Ui.GO &
@@ -55,6 +55,7 @@ Public Class DataTests
         "INSERT INTO tbl_pdcCommonItems (CProductNo, ItemNo) VALUES ('C1', 'I9')" & Ui.GO &
         "INSERT INTO tbl_pclIndex VALUES (1, 'DEFAULT')" & Ui.GO & "INSERT INTO tbl_pclIndex VALUES (3, 'Recommended')" & Ui.GO & "INSERT INTO tbl_pclIndex VALUES (8, 'Distributers')" & Ui.GO &
         "INSERT INTO tbl_pclItems VALUES (1, 'I9', 1)" & Ui.GO & "INSERT INTO tbl_pclItems VALUES (3, 'I9', 2)" & Ui.GO & "INSERT INTO tbl_pclItems VALUES (8, 'I9', 3)" & Ui.GO &
+        "INSERT INTO tbl_pclProducts VALUES (8, 'C1', 30)" & Ui.GO &
         "INSERT INTO tblIcons VALUES (0, NULL, NULL, NULL, NULL, NULL, NULL, NULL, 'OLD', 'Mine', 'My st', NULL, NULL)" & Ui.GO &
         "INSERT INTO tblPayment VALUES ('Special-D', 10, 0)" & Ui.GO & "INSERT INTO tblProperties VALUES ('SECRET1', 'old')"
 
@@ -102,7 +103,7 @@ Public Class DataTests
         Assert.Empty(ui.Messages)
         Ui.Script("master", "RESTORE DATABASE [grabbed] FROM DISK = '" & stFile & "' WITH MOVE 'Updatedata_dat' TO '" & Path.Combine(ui.Dir, "g.mdf") & "', MOVE 'Updatedata_log' TO '" & Path.Combine(ui.Dir, "g.ldf") & "'")
         Dim Q As Func(Of String, String) = Function(stQuery) String.Join(";", Ui.Rows("grabbed", stQuery))
-        Assert.Equal("D001|Spain|S-111|5;D002|Italy|I-222|6", Q("SELECT * FROM tbl_cntDistributors ORDER BY CodeNo"))
+        Assert.Equal("D001|Spain|S-111|5;D02|Italy|I-222|6", Q("SELECT * FROM tbl_cntDistributors ORDER BY CodeNo"))
         Assert.Equal("I1|Chair|0|0|False", Q("SELECT * FROM tbl_pdcItems"))
         Assert.Equal("1|Northwind Displays Inc.|Alex|Sample|False|False", Q("SELECT * FROM tbl_cntContacts"))
         Assert.Equal("2|1|Main St 1;1|1|555-1234;1|1|alex@nw", Q("SELECT * FROM tbl_cntAddresses") & ";" & Q("SELECT * FROM tbl_cntPhones") & ";" & Q("SELECT * FROM tbl_cntEMail"))
@@ -141,7 +142,7 @@ Public Class DataTests
         File.Delete(stBackup)
         Dim listed As New List(Of String)
         Update(stFile, Login(listed, "", "", "D001 - Spain", " ", "D009 - Peru", "S-111", "D001 - Spain", "I-222", "D001 - Spain", "S-111"))
-        Assert.Equal({"D001 - Spain", "D002 - Italy"}, listed)
+        Assert.Equal({"D001 - Spain", "D02 - Italy"}, listed)
         Assert.Equal({"Distributer cannot be blank.", "Password cannot be blank.", "The distributer is not in list!", "The password for this distributer is wrong!",
                       "Update data completed successfully!"}, ui.Messages)
         Assert.True(File.Exists(stBackup))
@@ -153,7 +154,7 @@ Public Class DataTests
         Assert.Equal("1|Wood;cm|1", Q("SELECT * FROM tbl_pdcFinishList") & ";" & Q("SELECT * FROM tbl_pdcLengthUnits"))
         Assert.Equal("1|DEFAULT;3|Recommended;8|Distributers", Q("SELECT * FROM tbl_pclIndex ORDER BY ID"))
         Assert.Equal("1|I9|1;3|I1|20;8|I1|18", Q("SELECT * FROM tbl_pclItems ORDER BY pclID"))
-        Assert.Equal("3|C2|50;8|C2|45", Q("SELECT * FROM tbl_pclProducts ORDER BY pclID"))
+        Assert.Equal("3|C2|50;8|C1|30;8|C2|45", Q("SELECT * FROM tbl_pclProducts ORDER BY pclID, ProductNo"))
         Assert.Equal("h1|HQLOGO|Mine|HQ", Q("SELECT Ico1, Logo, CompanyTitle1, CompanyTitle2 FROM tblIcons"))
         Assert.Equal("Special-D|30|True;SECRET1|s3cr3t", Q("SELECT * FROM tblPayment") & ";" & Q("SELECT * FROM tblProperties"))
         Assert.Equal("FK_tbl_pclItems_tbl_pclIndex", Q("SELECT name FROM sysobjects WHERE xtype = 'F'"))
@@ -170,19 +171,24 @@ Public Class DataTests
         Assert.Empty(Ui.Rows("master", "SELECT * FROM sysdatabases WHERE name = 'Updatedata'"))
     End Sub
 
-    ''' <summary>Without the supplier card the customer gets it after its highest SerNum; a failing step rolls the whole script back.</summary>
+    ''' <summary>Without the supplier card the customer gets it after its highest SerNum; a failing step rolls the whole script back; without the catalog the update ends in its error.</summary>
     <Fact>
     Public Sub UpdateData_AddsAMissingCardAfterTheLastSerNum_AndRollsBackOnAnError()
         Dim stFile As String = Prepare("INSERT INTO tbl_cntContacts (SerNum, Company) VALUES (6, 'Local')")
-        Update(stFile, Login(New List(Of String), "D002 - Italy", "I-222"))
+        Update(stFile, Login(New List(Of String), "D02 - Italy", "I-222"))
         Assert.Equal({"Update data completed successfully!"}, ui.Messages)
         Assert.Equal({"6|Local", "7|Northwind Displays Inc."}, Ui.Rows("cust", "SELECT SerNum, Company FROM tbl_cntContacts ORDER BY SerNum"))
         Assert.Equal({"0|I1|20", "1|I1|20", "6|I1|17"}, Ui.Rows("cust", "SELECT * FROM tbl_pclItems ORDER BY pclID"))
 
         Ui.Script("cust", "CREATE TABLE tblStop (ID int NULL)" & Ui.GO & "DROP TABLE tblProperties" & Ui.GO & "CREATE TABLE tblProperties (prpName nvarchar (20) NOT NULL, Extra int NOT NULL)")
-        Update(stFile, Login(New List(Of String), "D002 - Italy", "I-222"))
+        Update(stFile, Login(New List(Of String), "D02 - Italy", "I-222"))
         Assert.Equal({"There were errors on updating your data-file recorded in C:\errors.LOG"}, ui.Messages)
         Assert.Equal({"6|Local", "7|Northwind Displays Inc."}, Ui.Rows("cust", "SELECT SerNum, Company FROM tbl_cntContacts ORDER BY SerNum"))
         Assert.Contains("Error when executing ""INSERT INTO cust..tblProperties", File.ReadAllText("C:\Errors.log"))
+
+        Ui.Script("master", "DROP DATABASE DataStruct")
+        Update(stFile, Login(New List(Of String), "D02 - Italy", "I-222"))
+        Assert.Equal({"DataStruct", "There were errors on updating your data-file recorded in C:\errors.LOG"}, ui.Messages.Select(Function(m) If(m.Contains("DataStruct"), "DataStruct", m)))
+        Assert.Empty(Ui.Rows("master", "SELECT * FROM sysdatabases WHERE name = 'Updatedata'"))
     End Sub
 End Class

@@ -46,6 +46,7 @@ Public Class StructureTests
     <Fact>
     Public Sub GrabStructure_FillsTheCatalogFromTheDatabase_AndExportsIt()
         MakeDatabases()
+        Ui.Script("head", "CREATE TABLE Notes (CustomerID int NULL)" & Ui.GO & "ALTER TABLE Notes ADD CONSTRAINT FK_Notes FOREIGN KEY (CustomerID) REFERENCES tblCustomers (ID)")
         Dim stOut As String = Path.Combine(ui.Dir, "out")
         Grab(stOut)
         Grab(stOut)
@@ -66,6 +67,7 @@ Public Class StructureTests
         Assert.Equal({"spCountOrders|CREATE PROCEDURE spCountOrders AS SELECT COUNT(*) FROM tblOrders WHERE Code = 'A'"}, Ui.Rows("DataStruct", "SELECT Name, [SQL] FROM tblProcedures"))
         Assert.Equal({"FK_tblOrders_tblCustomers|tblOrders|tblCustomers|CustomerID|ID|True|False|1"},
                      Ui.Rows("DataStruct", "SELECT Name, PTable, FTable, PField, FField, CascadeDelete, CascadeUpdate, SerNum FROM qryRelationsDetails"))
+        Assert.Equal({"1"}, Ui.Rows("DataStruct", "SELECT COUNT(*) FROM tblRelationDetails"))
     End Sub
 
     <Fact>
@@ -134,7 +136,7 @@ Public Class StructureTests
         Assert.Equal({"Couldn't find update structure file: '" & Path.Combine(ui.Dir, "nowhere", "DataStruct.dat") & "'"}, ui.Messages)
     End Sub
 
-    ''' <summary>A relation over two columns becomes one constraint; a procedure longer than one syscomments row is joined into one.</summary>
+    ''' <summary>A relation over two columns becomes one constraint; a procedure longer than one syscomments row is joined into one; indexes of one name on two tables stay apart.</summary>
     <Fact>
     Public Sub UpdateStructure_JoinsRelationColumnsAndProcedureChunks()
         Ui.MakeCatalog()
@@ -142,7 +144,8 @@ Public Class StructureTests
         Dim stLong As String = "CREATE PROCEDURE spLong AS SELECT '" & New String("x"c, 5000) & "' AS A, 'it''s' AS B"
         Ui.Script("head", "CREATE TABLE tblA (K1 int NOT NULL, K2 int NOT NULL)" & Ui.GO & "ALTER TABLE tblA ADD CONSTRAINT PK_tblA PRIMARY KEY (K1, K2)" & Ui.GO &
                   "CREATE TABLE tblB (ID int NOT NULL, A1 int NULL, A2 int NULL)" & Ui.GO &
-                  "ALTER TABLE tblB ADD CONSTRAINT FK_tblB_tblA FOREIGN KEY (A1, A2) REFERENCES tblA (K1, K2)" & Ui.GO & stLong)
+                  "ALTER TABLE tblB ADD CONSTRAINT FK_tblB_tblA FOREIGN KEY (A1, A2) REFERENCES tblA (K1, K2)" & Ui.GO & stLong & Ui.GO &
+                  "CREATE INDEX IX_Same ON tblB (A2)" & Ui.GO & "CREATE TABLE tblC (X int NULL)" & Ui.GO & "CREATE INDEX IX_Same ON tblC (X)")
         Dim stOut As String = Path.Combine(ui.Dir, "out")
         Grab(stOut)
         Assert.Equal(2, Ui.Rows("head", "SELECT text FROM syscomments").Count)
@@ -150,5 +153,7 @@ Public Class StructureTests
         Assert.Equal({"Update data completed successfully!"}, ui.Messages)
         Assert.Equal({"FK_tblB_tblA|2|1|1", "FK_tblB_tblA|3|2|2"}, Ui.Rows("cust", "SELECT o.name, k.fkey, k.rkey, k.keyno FROM sysforeignkeys k INNER JOIN sysobjects o ON o.id = k.constid ORDER BY k.keyno"))
         Assert.Equal(stLong, String.Join("", Ui.Rows("cust", "SELECT c.text FROM syscomments c INNER JOIN sysobjects o ON o.id = c.id WHERE o.name = 'spLong' ORDER BY c.colid")))
+        Assert.Equal({"tblB|A2", "tblC|X"}, Ui.Rows("cust", "SELECT o.name, c.name FROM sysindexes x INNER JOIN sysobjects o ON o.id = x.id INNER JOIN sysindexkeys k ON k.id = x.id AND k.indid = x.indid " &
+                                                   "INNER JOIN syscolumns c ON c.id = k.id AND c.colid = k.colid WHERE x.name = 'IX_Same' ORDER BY o.name"))
     End Sub
 End Class
