@@ -1,4 +1,4 @@
-''' <summary>Job 11: Copy access data, from a real Access file (the npm package mdb's test/fruit.mdb, its tables renamed to tbl names).</summary>
+''' <summary>Copy access data, from a real Access file (the npm package mdb's test/fruit.mdb, its tables renamed to tbl names).</summary>
 <Collection("ui")>
 Public Class AccessTests
     Private ReadOnly ui As New Ui

@@ -1,4 +1,4 @@
-''' <summary>Jobs 7, 9 and 10: Grab data into Updatedata.dat, and Update data from it after the distributor's login.</summary>
+''' <summary>Grab data into Updatedata.dat, and Update data from it after the distributor's login.</summary>
 <Collection("ui")>
 Public Class DataTests
     Private ReadOnly ui As New Ui

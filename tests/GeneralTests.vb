@@ -1,4 +1,4 @@
-''' <summary>Jobs 1-5, 12 and 13: start, the General tab, the pickers and Exit.</summary>
+''' <summary>The start, the General tab, the pickers and Exit.</summary>
 <Collection("ui")>
 Public Class GeneralTests
     Private ReadOnly ui As New Ui

@@ -1,4 +1,4 @@
-''' <summary>Jobs 6 and 8: Grab structure into the DataStruct catalog, and Update structure from its DataStruct.dat.</summary>
+''' <summary>Grab structure into the DataStruct catalog, and Update structure from its DataStruct.dat.</summary>
 <Collection("ui")>
 Public Class StructureTests
     Private ReadOnly ui As New Ui
