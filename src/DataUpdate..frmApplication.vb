@@ -141,7 +141,7 @@ tError:
         End With
     End Sub
 
-    Private Sub txtStructPath_ModifiedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles txt_grbStructPath.TextChanged
+    Private Sub txt_grbStructPath_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles txt_grbStructPath.TextChanged
         ' Update structure reads the DataStruct.dat that Grab structure writes into this folder.
         txt_migStructPath.Text = txt_grbStructPath.Text + "\DataStruct.dat"
     End Sub

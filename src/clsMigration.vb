@@ -958,40 +958,40 @@ L2:
     ''' </summary>
     Private Sub TransferTableData(ByRef tdf As DAO.TableDef)
         Dim fIdentity As Boolean, fText As Boolean = False
-        Dim rs1 As ADODB.Recordset
+        Dim rs As ADODB.Recordset
         Dim stTable As String, stSQL As String, stFields As String, stValues As String
         Dim stField As String, stIdentity As String = ""
 
         stTable = tdf.Name
-        rs1 = m_cnn.Execute("SELECT t1.name,convert(bit,status & 128) IsIdentity FROM syscolumns t1 WHERE ID=OBJECT_ID('" & Replace(stTable, "'", "''") & "')")
-        If Not (rs1.BOF And rs1.EOF) Then rs1.MoveFirst()
+        rs = m_cnn.Execute("SELECT t1.name,convert(bit,status & 128) IsIdentity FROM syscolumns t1 WHERE ID=OBJECT_ID('" & Replace(stTable, "'", "''") & "')")
+        If Not (rs.BOF And rs.EOF) Then rs.MoveFirst()
         stFields = ""
         stValues = ""
         fIdentity = False
 
-        While Not rs1.EOF
+        While Not rs.EOF
             stField = ""
             ' DAO raises an error for a missing field name. The error is suppressed, so stField
             ' stays empty and the column is skipped.
             On Error Resume Next
-            stField = tdf.Fields(rs1.Fields("Name").Value).Name
+            stField = tdf.Fields(rs.Fields("Name").Value).Name
             On Error GoTo 0
             System.Windows.Forms.Application.DoEvents()
             If stField <> "" Then
-                stFields = stFields & "[" & rs1.Fields("Name").Value & "],"
+                stFields = stFields & "[" & rs.Fields("Name").Value & "],"
                 ' Memo columns are inserted as Null here. Their values are written later by the
                 ' "~" step through UpdateMemoFields.
                 If tdf.Fields(stField).Type = DAO.DataTypeEnum.dbMemo Then
                     fText = True
                     stValues = stValues & "Null,"
                 Else
-                    stValues = stValues & "[" & rs1.Fields("Name").Value & "],"
+                    stValues = stValues & "[" & rs.Fields("Name").Value & "],"
                 End If
 
             End If
 
-            If rs1.Fields("IsIdentity").Value Then fIdentity = True : stIdentity = rs1.Fields("Name").Value
-            rs1.MoveNext()
+            If rs.Fields("IsIdentity").Value Then fIdentity = True : stIdentity = rs.Fields("Name").Value
+            rs.MoveNext()
         End While
 
         ' A table with no shared columns gets neither DELETE nor INSERT, so its existing data

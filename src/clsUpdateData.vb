@@ -185,7 +185,7 @@ Public Class clsUpdateData
         Dim rs As ADODB.Recordset
         Dim i As Integer, j As Integer, k As Integer
         Dim stR() As String, stSQL As String
-        Dim stRtn As String, stFie As String, stFields As String, stValues As String
+        Dim stRtn As String, stField As String, stFields As String, stValues As String
         Dim bValueField As Boolean, bIdField As Boolean, bAnyIdentity As Boolean
         Dim stType As String
 
@@ -204,14 +204,14 @@ Public Class clsUpdateData
         bAnyIdentity = False
         While Not rs.EOF
             bValueField = True
-            stFie = ""
+            stField = ""
             On Error Resume Next
-            stFie = rs.Fields("Name").Value
+            stField = rs.Fields("Name").Value
             On Error GoTo 0
             ' Keeps the form responsive while the column list is read.
             System.Windows.Forms.Application.DoEvents()
 
-            If stFie <> "" And stFie <> "ts" Then
+            If stField <> "" And stField <> "ts" Then
                 bIdField = False
                 If IsArray(Args) Then
                     i = LBound(Args)
@@ -219,7 +219,7 @@ Public Class clsUpdateData
                     ' in range; with 4 args only i = 0 and i = 2 are checked. With no Args, UBound
                     ' is -1, the loop is skipped, and the column is copied as it is.
                     While i < UBound(Args) And Not bIdField
-                        bIdField = (stFie = Args(i))
+                        bIdField = (stField = Args(i))
                         If Not bIdField Then i += 2
                     End While
                     If bIdField Then
@@ -537,7 +537,7 @@ ErrH:
     End Sub
 
     Public Sub UpdateData()
-        Dim NoError As Boolean = False, bOK As Boolean = False
+        Dim fError As Boolean = False, bOK As Boolean = False
         Dim stMsg As String, stErr As String, stBackUpPath As String
 
         On Error GoTo ErrH
@@ -606,8 +606,7 @@ ErrH:
         utlCreateRelations(m_cnn, m_Execution)
         ' The update statements are unqualified, so they act on m_stDatabase.
         m_cnn.DefaultDatabase = m_stDatabase
-        ' NoError is True when ExecPlan returns False; that case shows the error message below.
-        NoError = Not m_Execution.ExecPlan(ConnectLine(), True)
+        fError = Not m_Execution.ExecPlan(ConnectLine(), True)
         System.Windows.Forms.Application.DoEvents()
 
         m_frmProgress.SetStatus("Deleting temporary file...")
@@ -634,7 +633,7 @@ ErrL:
             Shell("notepad " & ControlChars.Quote & LogFile & ControlChars.Quote, AppWinStyle.MaximizedFocus)
             Shell("notepad " & ControlChars.Quote & ErrorFile & ControlChars.Quote, AppWinStyle.MaximizedFocus)
         Else
-            If NoError Then
+            If fError Then
                 MessageBox.Show("There were errors on updating your data-file recorded in " & _
                     "C:\errors.LOG", "Update Data", MessageBoxButtons.OK, MessageBoxIcon.Error)
             ElseIf bOK Then
@@ -654,12 +653,12 @@ ErrH:
         Print(1, "")
         Print(1, stErr)
         FileClose(1)
-        NoError = True
+        fError = True
 
         Resume ErrL
 
         MsgBox(Err.Description)
-        NoError = True
+        fError = True
         Resume ErrL
     End Sub
 

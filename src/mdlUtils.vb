@@ -341,10 +341,10 @@ L2:
     End Function
 
     Public Function utlDBExist(ByRef cnn As ADODB.Connection, ByVal Database As String) As Boolean
-        Dim rstDev As ADODB.Recordset
+        Dim rs As ADODB.Recordset
 
-        rstDev = cnn.Execute("SELECT * FROM master..sysdatabases WHERE  Name='" & SqlText(Database) & "'")
-        utlDBExist = Not (rstDev.BOF And rstDev.EOF)
+        rs = cnn.Execute("SELECT * FROM master..sysdatabases WHERE  Name='" & SqlText(Database) & "'")
+        utlDBExist = Not (rs.BOF And rs.EOF)
 
     End Function
 
