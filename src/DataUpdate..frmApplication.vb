@@ -346,7 +346,6 @@ tError:
         ' (AdminLogin, AdminPassword), whatever the login fields say, because the target database
         ' does not exist yet.
         stConnectionString = utlConnectLine(cmbServer.Text, "master", Configuration.ConfigurationSettings.AppSettings("AdminLogin"), Configuration.ConfigurationSettings.AppSettings("AdminPassword"), True)
-        objSQL = New ADODB.Connection
         objSQL = utlConnectDatabase(stConnectionString)
         If objSQL Is Nothing Then
             MessageBox.Show("Couldn't connect to '" & cmbServer.Text & "' server", "Update data", MessageBoxButtons.OK, MessageBoxIcon.Warning)

@@ -8,7 +8,6 @@ Public Class clsMigration
 
 #Region "Constants, Global variables and Objects"
     Dim WithEvents m_Execution As New clsExecution
-    Dim CNN_STRING As String
     Dim m_frmProgress As frmProgress
 
     Dim m_cnn As ADODB.Connection
@@ -80,12 +79,8 @@ Public Class clsMigration
 
 #Region "Initialization functions"
 
-    ''' <summary>
-    ''' Also stores the result in CNN_STRING.
-    ''' </summary>
     Private Function ConnectLine() As String
-        CNN_STRING = utlConnectLine(m_stServer, m_stDatabase, m_stUser, m_stPassword, True)
-        Return CNN_STRING
+        Return utlConnectLine(m_stServer, m_stDatabase, m_stUser, m_stPassword, True)
     End Function
 
 
@@ -500,7 +495,7 @@ L0:
     ''' inserts the name of each changed table into tbl_tmpTables.
     ''' </summary>
     Private Sub MarkTables()
-        Dim fChangeTable As Boolean, fChangeField As Boolean, rs1 As ADODB.Recordset, rs2 As ADODB.Recordset, rs3 As ADODB.Recordset
+        Dim fChangeTable As Boolean, fChangeField As Boolean, rs1 As ADODB.Recordset, rs3 As ADODB.Recordset
 
         Dim stTable As String
         Dim stSQL As String, fMarked As Boolean
@@ -633,7 +628,7 @@ L0:
     Private Sub CopyTableData(ByVal stSource As String, ByVal stTarget As String)
         Dim rsSource As New ADODB.Recordset, rsTarget As New ADODB.Recordset, fIdentity As Boolean
         Dim stFields As String, stSQL As String
-        Dim stSourceTable As String, stTargetTable As String
+        Dim stTargetTable As String
 
         fIdentity = False
 

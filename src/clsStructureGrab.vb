@@ -7,7 +7,6 @@ Imports ADODB
 ''' </summary>
 Public Class clsStructureGrab
     Private WithEvents m_Execution As clsExecution
-    Dim CNN_STRING As String
     Dim m_cnn As ADODB.Connection
     Private m_stServer As String
     Private m_stDatabase As String
@@ -56,8 +55,7 @@ Public Class clsStructureGrab
         End Set
     End Property
     Private Function ConnectLine() As String
-        CNN_STRING = utlConnectLine(m_stServer, m_stDatabase, m_stUser, m_stPassword, True)
-        ConnectLine = CNN_STRING
+        ConnectLine = utlConnectLine(m_stServer, m_stDatabase, m_stUser, m_stPassword, True)
     End Function
 
     ''' <summary>
@@ -141,7 +139,6 @@ Public Class clsStructureGrab
     ''' </summary>
     Private Sub GrabRelations()
         Dim stSQL As String
-        Dim rst As New ADODB.Recordset
         m_cnn.Execute("DELETE t FROM DataStruct..tblRelations AS t ")
         m_cnn.Execute("DELETE t FROM DataStruct..tblRelationDetails AS t ")
         ' Cascade rules become 1 for CASCADE and 0 for anything else.

@@ -2,9 +2,7 @@ Public Class clsUpdateData
     Const DATA_NO_CHANGE = "Data no change"
 
     Const LogFile = "C:\Vista.LOG"
-    Const ErrorFile = "C:\" & "errors.LOG"
-
-    Private CNN_STRING As String
+    Const ErrorFile = "C:\errors.LOG"
 
     Private m_frmProgress As frmProgress
 
@@ -67,12 +65,11 @@ Public Class clsUpdateData
     End Property
 
     Private Function ConnectLine() As String
-        CNN_STRING = utlConnectLine(m_stServer, m_stDatabase, m_stUser, m_stPassword, True)
-        Return CNN_STRING
+        Return utlConnectLine(m_stServer, m_stDatabase, m_stUser, m_stPassword, True)
     End Function
 
     Private Sub GrabItems()
-        Dim i As Long, stR() As String
+        Dim i As Long
         ' Here for Items
         CopyTable("Updatedata", m_stDatabase, "tbl_pdcItems", "DELETED=0", _
             "Cost", DATA_NO_CHANGE, "UnitCost", DATA_NO_CHANGE)
@@ -85,7 +82,7 @@ Public Class clsUpdateData
         ' Every item-supplier link is pointed at the supplier card as renumbered by GrabSupplier,
         ' with UnitCost set to 0.
         CopyTable("Updatedata", m_stDatabase, "tbl_pdcItemsSuppliers", "", _
-            "ContactID", CStr(i), "UnitCost", CStr(0))
+            "ContactID", CStr(i), "UnitCost", "0")
     End Sub
 
     Private Sub GrabFinishes()
@@ -97,7 +94,6 @@ Public Class clsUpdateData
 
     Private Function GrabSupplier() As Long
         Dim rs As ADODB.Recordset, i As Long
-        Dim stR() As String, stSQL As String
 
         ' Exit Function here leaves the return value at 0, so item supplier links then get
         ' ContactID 0.
@@ -112,10 +108,10 @@ Public Class clsUpdateData
         ' The supplier card is renumbered to SerNum 1 with Client 0 in the transfer database.
         ' UpdateVistaCard relies on finding it at SerNum=1.
         CopyTable("Updatedata", m_stDatabase, "tbl_cntContacts", "SerNum=" & CStr(i), _
-            "SerNum", CStr(1), "Client", CStr(0))
-        CopyTable("Updatedata", m_stDatabase, "tbl_cntAddresses", "SerNum=" & CStr(i), "SerNum", CStr(1))
-        CopyTable("Updatedata", m_stDatabase, "tbl_cntPhones", "SerNum=" & CStr(i), "SerNum", CStr(1))
-        CopyTable("Updatedata", m_stDatabase, "tbl_cntEMail", "SerNum=" & CStr(i), "SerNum", CStr(1))
+            "SerNum", "1", "Client", "0")
+        CopyTable("Updatedata", m_stDatabase, "tbl_cntAddresses", "SerNum=" & CStr(i), "SerNum", "1")
+        CopyTable("Updatedata", m_stDatabase, "tbl_cntPhones", "SerNum=" & CStr(i), "SerNum", "1")
+        CopyTable("Updatedata", m_stDatabase, "tbl_cntEMail", "SerNum=" & CStr(i), "SerNum", "1")
         GrabSupplier = 1
     End Function
 
@@ -131,7 +127,6 @@ Public Class clsUpdateData
     Private Sub GrabPriceList(ByVal stPriceList As String, Optional ByVal pclID As Long = -1)
         Dim i As Long
         Dim rs As ADODB.Recordset
-        Dim stR() As String, stSQL As String
 
         rs = m_cnn.Execute("SELECT * FROM tbl_pclIndex WHERE Name='" & Replace(stPriceList, "'", "''") & "'")
         If rs.BOF And rs.EOF Then
@@ -164,7 +159,7 @@ Public Class clsUpdateData
     End Sub
 
     Private Sub GrabTerms()
-        CopyTable("Updatedata", m_stDatabase, "tblPayment", "PayMent='Special-D'", "Hide", CStr(-1))
+        CopyTable("Updatedata", m_stDatabase, "tblPayment", "PayMent='Special-D'", "Hide", "-1")
     End Sub
 
     Private Sub GrabProperties()
@@ -183,11 +178,10 @@ Public Class clsUpdateData
     Private Sub CopyTable(ByVal stTDatabase As String, ByVal stSDatabase As String, _
             ByRef stTable As String, ByVal stCriteria As String, ByVal ParamArray Args() As String)
         Dim rs As ADODB.Recordset
-        Dim i As Integer, j As Integer, k As Integer
+        Dim i As Integer
         Dim stR() As String, stSQL As String
-        Dim stRtn As String, stField As String, stFields As String, stValues As String
+        Dim stField As String, stFields As String, stValues As String
         Dim bValueField As Boolean, bIdField As Boolean, bAnyIdentity As Boolean
-        Dim stType As String
 
         ' status & 128 marks identity columns. systypes is grouped by xtype and reduced with
         ' Min(name), so each column joins to exactly one type name.
@@ -371,7 +365,7 @@ ErrL:
         Exit Sub
 
 ErrH:
-        stErr = "ERROR" & " - " & CStr(Err.Number) & ":" & Err.Description
+        stErr = "ERROR - " & CStr(Err.Number) & ":" & Err.Description
         MsgBox(Err.Description)
         Err.Clear()
         On Error Resume Next
@@ -399,7 +393,7 @@ ErrH:
     End Sub
 
     Private Sub UpdateProducts()
-        Dim stSQL As Object
+        Dim stSQL As String
 
         ' The product lists are compared now, outside the plan. Only CProductNo values missing
         ' from the local tbl_pdcCommon are recorded. COLLATE DATABASE_DEFAULT stops a collation
@@ -508,7 +502,6 @@ ErrH:
     Private Sub UpdateVistaCard()
         Dim rs As ADODB.Recordset
         Dim i As Long
-        Dim stR() As String, stSQL As String
 
         rs = m_cnn.Execute("SELECT SerNum FROM tbl_cntContacts WHERE Company='Northwind Displays Inc.' AND " & _
             "FirstName='Alex' AND LastName='Sample' AND DELETED=0")
@@ -538,7 +531,7 @@ ErrH:
 
     Public Sub UpdateData()
         Dim fError As Boolean = False, bOK As Boolean = False
-        Dim stMsg As String, stErr As String, stBackUpPath As String
+        Dim stErr As String, stBackUpPath As String
 
         On Error GoTo ErrH
         m_cnn = utlConnectDatabase(ConnectLine())
@@ -565,7 +558,7 @@ ErrH:
 
         ' The backup name is day_month_year without zero padding, so a second run on the same day
         ' reuses the same path.
-        stBackUpPath = Application.StartupPath & "\" & "Vista-BackUp" & _
+        stBackUpPath = Application.StartupPath & "\Vista-BackUp" & _
             CStr(DatePart(DateInterval.Day, Now())) & "_" & _
             CStr(DatePart(DateInterval.Month, Now())) & "_" & _
             CStr(DatePart(DateInterval.Year, Now()))
@@ -643,7 +636,7 @@ ErrL:
         Exit Sub
 
 ErrH:
-        stErr = "ERROR" & " - " & CStr(Err.Number) & ":" & Err.Description
+        stErr = "ERROR - " & CStr(Err.Number) & ":" & Err.Description
         MsgBox(Err.Description)
         Err.Clear()
         On Error Resume Next
@@ -665,10 +658,9 @@ ErrH:
     Private Function GetDistributer() As String
         ' Builds "CodeNo - Country;SerialNo;" for each distributor and drops the last separator
         ' before passing the list to the dialog.
-        Dim fTmp As frmDistributerLogin, rs As ADODB.Recordset, stData, stDist As String
+        Dim fTmp As frmDistributerLogin, rs As ADODB.Recordset, stDist As String
 
         fTmp = New frmDistributerLogin
-        rs = New ADODB.Recordset
         rs = m_cnn.Execute("SELECT * FROM Updatedata..tbl_cntDistributors")
         If Not (rs.BOF And rs.EOF) Then rs.MoveFirst()
 

@@ -9,6 +9,6 @@ Module mdlGeneral
 	Public Const VISTA_DATA As String = "VistaData"
 	Public Function VerType() As String
         ' Read from appSettings on every call, so the value is not cached.
-        VerType = CStr(ConfigurationSettings.AppSettings("VerType"))
+        VerType = ConfigurationSettings.AppSettings("VerType")
 	End Function
 End Module

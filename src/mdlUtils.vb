@@ -106,7 +106,7 @@ L0:
 
     Public Sub utlCreateRelations(ByRef m_cnn As ADODB.Connection, ByRef m_Execution As clsExecution)
 
-        Dim rs As New ADODB.Recordset
+        Dim rs As ADODB.Recordset
         Dim Cascade, CascUp, LastRelation As Boolean
         Dim l_stName, l_stPTable, l_stFTable, l_stPField, l_stFField As String
         Dim RelationID As Long
@@ -244,7 +244,7 @@ L0:
         Dim cmdCreateDir As String
         cmdCreateDir = "xp_cmdshell 'mkdir """ & ShellPath(stLocation) & """'"
 
-        Dim cmdDelete As Object
+        Dim cmdDelete As String
 
         cmdDelete = "xp_cmdshell 'DEL """ & ShellPath(stLocation & "\" & stDatabase & ".dat") & """'"
 
@@ -329,14 +329,10 @@ L2:
     End Function
 
     Private Function ExtractDir(ByVal FilePath As Object) As String
-        Dim l_Pos As Integer
-        l_Pos = InStrRev(FilePath, "\")
         ExtractDir = Left(FilePath, InStrRev(FilePath, "\") - 1)
     End Function
 
     Private Function ExtractFile(ByVal FilePath As Object) As String
-        Dim l_Pos As Integer
-        l_Pos = InStrRev(FilePath, "\")
         ExtractFile = Right(FilePath, Len(FilePath) - InStrRev(FilePath, "\"))
     End Function
 
@@ -352,7 +348,7 @@ L2:
         On Error Resume Next
         Dim stCreateString, stAddSysAdmin, l_stAddRole, l_stAddUser
 
-        stCreateString = "sp_addlogin  @loginame = '" & SqlText(stLoginName) & "',@passwd = '" & SqlText(stPassword.ToString) & "'"
+        stCreateString = "sp_addlogin  @loginame = '" & SqlText(stLoginName) & "',@passwd = '" & SqlText(stPassword) & "'"
 
         stAddSysAdmin = "sp_addsrvrolemember '" & SqlText(stLoginName) & "','sysadmin'"
 
