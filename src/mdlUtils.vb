@@ -158,10 +158,10 @@ L0:
     End Sub
 
     Public Sub utlDropDatabase(ByRef m_cnn As ADODB.Connection, ByVal stDatabase As String)
-        Dim stDefa As String
+        Dim stDefaultDB As String
         Dim stDir As String
 
-        stDefa = m_cnn.DefaultDatabase
+        stDefaultDB = m_cnn.DefaultDatabase
         m_cnn.DefaultDatabase = "master"
         stDir = GetServerDir(m_cnn)
 
@@ -176,8 +176,8 @@ L0:
 
         m_cnn.Close()
         m_cnn.Open("")
-        If m_cnn.DefaultDatabase <> stDefa Then
-            m_cnn.DefaultDatabase = stDefa
+        If m_cnn.DefaultDatabase <> stDefaultDB Then
+            m_cnn.DefaultDatabase = stDefaultDB
         End If
 
     End Sub
@@ -185,11 +185,11 @@ L0:
     Public Function utlCreateDatabase(ByRef m_cnn As ADODB.Connection, ByVal stDatabase As String, ByVal Overwrite As Boolean, Optional ByVal Location As String = "") As Boolean
         Dim stCreateDB As String
         Dim stCreateDir As String
-        Dim stDefa As String
+        Dim stDefaultDB As String
         Dim stDir As String
 
         On Error GoTo L0
-        stDefa = m_cnn.DefaultDatabase
+        stDefaultDB = m_cnn.DefaultDatabase
         m_cnn.DefaultDatabase = "master"
 
         If Location <> "" Then
@@ -220,8 +220,8 @@ L0:
 
         m_cnn.Open("")
 
-        If m_cnn.DefaultDatabase <> stDefa Then
-            m_cnn.DefaultDatabase = stDefa
+        If m_cnn.DefaultDatabase <> stDefaultDB Then
+            m_cnn.DefaultDatabase = stDefaultDB
         End If
         utlCreateDatabase = True
         Exit Function
